@@ -1,0 +1,20 @@
+Namespace DataGridRowHeaderText
+    Partial Class MyDataGrid
+        Inherits DataGrid
+
+        Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+            If disposing Then
+                If Not (components Is Nothing) Then
+                    components.Dispose()
+                End If
+            End If
+            MyBase.Dispose(disposing)
+        End Sub
+
+        Private components As System.ComponentModel.IContainer
+
+        Private Sub InitializeComponent()
+            components = New System.ComponentModel.Container
+        End Sub
+    End Class
+End Namespace

@@ -1,0 +1,428 @@
+Option Strict Off
+Option Explicit On
+Imports System.Data.SqlClient
+
+Partial Public Class frm_Etc_Yoyaku
+    Inherits System.Windows.Forms.Form
+
+#Region "よやくTableへ登録"
+    ' よやくTableへ登録
+    Private Function YoyakuAdd(ByVal SeitoNo As Double, ByVal BookNo As Integer)
+
+        Dim NowDate As DateTime = DateTime.Now
+
+        For i As Integer = 0 To tblYoyaku.Rows.Count - 1
+
+            ' Only rows already loaded into tblYoyaku are checked, and the book is matched on the
+            ' form-level Id, not on BookNo.
+            If tblYoyaku.Rows(i).ItemArray(2) = Id And tblYoyaku.Rows(i).ItemArray(5) = SeitoNo Then
+                If School_Mode = 0 Then
+                    Call MessageBox.Show("この本はすでによやくされています。", "かくにん", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                Else
+                    Call MessageBox.Show("この本はすでに予約されています。", "確認", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                End If
+                ' The list is reloaded and every field cleared so the next scan starts from an
+                ' empty screen.
+                Call YoyakuSearch()
+                txt_Code.Text = ""
+                txt_Name.Text = ""
+                txt_Gakka.Text = ""
+                txt_Class.Text = ""
+                txt_Gakunen.Text = ""
+                txt_Bangou.Text = ""
+                lbl_BookCode1.Text = ""
+                txt_BookName.Text = ""
+                txt_Copy.Text = ""
+                txt_Series.Text = ""
+                txt_Author.Text = ""
+                txt_Code.Focus()
+                Exit Function
+            End If
+
+        Next
+
+        Dim oSQL As String = "INSERT INTO Ｔ＿予約 ( 予約日,ID, 生徒番号 ) "
+        oSQL = oSQL & "VALUES('" & Format(NowDate, "yyyy/MM/dd HH:mm:ss") & "',"
+        ' From frm_14_Search the book ID is the form-level Id; otherwise it is looked up from
+        ' lbl_BookCode1 through BookCODE_ID.
+        If OwnerFormName = "frm_14_Search" Then
+            oSQL = oSQL & Id & ","
+        Else
+            oSQL = oSQL & CInt(BookCODE_ID()) & ","
+        End If
+        oSQL = oSQL & SeitoNo & ")"
+
+        oConn.ConnectionString = Connection
+        oCommand.Connection = oConn
+        oConn.Open()
+
+        Try
+
+            oCommand.CommandText = oSQL
+            oCommand.ExecuteNonQuery()
+            ' oCommand is shared with YoyakuRankAdd and YoyakuUserSerch, so parameters are cleared
+            ' after each use.
+            oCommand.Parameters.Clear()
+
+        Catch ex As Exception
+            ' The exception text is the only return value; on success the function returns
+            ' Nothing.
+            Return ex.ToString
+        Finally
+            If Not (oConn Is Nothing) Then
+                oConn.Close()
+            End If
+        End Try
+
+        txt_Code.Text = ""
+        txt_Name.Text = ""
+        txt_Gakka.Text = ""
+        txt_Class.Text = ""
+        txt_Gakunen.Text = ""
+        txt_Bangou.Text = ""
+
+        ' When lbl_BookCode1 is disabled the book fields stay on screen for the next student.
+        If lbl_BookCode1.Enabled = True Then
+            lbl_BookCode1.Text = ""
+            txt_BookName.Text = ""
+            txt_Copy.Text = ""
+            txt_Series.Text = ""
+            txt_Author.Text = ""
+        End If
+
+        Call YoyakuSearch()
+
+    End Function
+#End Region
+
+#Region "登録番号から図書Tableを検索"
+    '登録番号から図書Tableを検索
+    '図書Tableの登録番号
+    Private Function BookCODE_ID() As Double
+
+        ' These locals shadow the form-level connection and command, so the lookup can run from
+        ' inside YoyakuRankAdd while the shared command is open and half filled with parameters.
+        Dim oConn As New SqlConnection()
+        Dim oCommand As New SqlCommand()
+        Dim oDataReader As SqlDataReader = Nothing
+        '検索語の図書Tableの登録番号を確認するSQL文
+        Dim oSQL As String = "SELECT Ｔ＿図書.登録番号, Ｔ＿図書詳細.ID "
+        oSQL &= "FROM Ｔ＿図書 INNER JOIN Ｔ＿図書詳細 ON Ｔ＿図書.ID = Ｔ＿図書詳細.ID "
+        oSQL &= "WHERE Ｔ＿図書詳細.ID= "
+        oSQL &= "@ID"
+        ' Only books with 除籍フラグ and 不明図書フラグ both 0 are found.
+        oSQL &= " AND Ｔ＿図書.除籍フラグ=0 "
+        oSQL &= "AND Ｔ＿図書.不明図書フラグ=0"
+        ' GROUP BY collapses duplicate rows from the join; only the first row is read.
+        oSQL &= " GROUP BY Ｔ＿図書.登録番号, Ｔ＿図書詳細.ID"
+
+        Try
+            oConn.ConnectionString = Connection
+            oCommand.Connection = oConn
+            oCommand.CommandText = oSQL
+            ' The label text holds the ID itself and is compared with Ｔ＿図書詳細.ID.
+            oCommand.Parameters.AddWithValue("@ID", lbl_BookCode1.Text)
+            oConn.Open()
+            oDataReader = oCommand.ExecuteReader()
+            ' When no row matches, the message is shown and the function falls through and returns
+            ' 0.
+            If oDataReader.HasRows = False Then
+                If School_Mode = 0 Then
+                    Call MessageBox.Show("がいとうの本がありません。", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                Else
+                    Call MessageBox.Show("該当する本が存在しません。", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error) 'デフォルトの設定でメッセージを表示する
+                End If
+                txt_Code.Focus()
+            Else
+                oDataReader.Read()
+                Return CInt(oDataReader("ID"))
+            End If
+
+        Catch ex As Exception
+            If Not (oDataReader Is Nothing) Then
+                oDataReader.Close()
+            End If
+            If Not (oConn Is Nothing) Then
+                oConn.Close()
+            End If
+            Return ex.Message
+        Finally
+            If Not (oDataReader Is Nothing) Then
+                oDataReader.Close()
+            End If
+            If Not (oConn Is Nothing) Then
+                oConn.Close()
+            End If
+        End Try
+    End Function
+
+#End Region
+
+#Region "よやくTableへ登録"
+    Private Function YoyakuRankAdd(ByVal SeitoNo As Double, ByVal BookNo As Integer)
+        Dim NowDate As DateTime = DateTime.Now
+        Dim oSQL As String = "INSERT INTO Ｔ＿予約ランク ( 予約日,ID, 生徒番号 ) VALUES(@予約日,@ID, @生徒番号)"
+
+        oConn.ConnectionString = Connection
+        oCommand.Connection = oConn
+        oConn.Open()
+
+        Try
+            oCommand.CommandText = oSQL
+            oCommand.Parameters.Add(New SqlParameter("@予約日", SqlDbType.DateTime))
+            oCommand.Parameters("@予約日").Value = NowDate.ToString
+
+            ' SmallInt holds -32768 to 32767; a larger ID throws, and the exception text is
+            ' returned.
+            oCommand.Parameters.Add(New SqlParameter("@ID", SqlDbType.SmallInt))
+            ' This ID always comes from lbl_BookCode1 through BookCODE_ID, whatever OwnerFormName
+            ' is.
+            oCommand.Parameters("@ID").Value = CInt(BookCODE_ID())
+
+            oCommand.Parameters.Add(New SqlParameter("@生徒番号", SqlDbType.Float))
+            oCommand.Parameters("@生徒番号").Value = SeitoNo
+
+            oCommand.ExecuteNonQuery()
+            oCommand.Parameters.Clear()
+
+        Catch ex As Exception
+            Return ex.ToString
+        Finally
+            If Not (oConn Is Nothing) Then
+                oConn.Close()
+            End If
+        End Try
+    End Function
+
+#End Region
+
+#Region "利用者読み込み"
+    '利用者読み込み
+    Private Function YoyakuUserSerch()
+
+        '予約の場合
+        Dim SeitoNo As Double = CDbl(txt_Code.Text)
+        Dim BookCode As String = Me.lbl_BookCode1.Text
+
+        ' A loaded book name means reserve mode; an empty one means list the student's
+        ' reservations.
+        If Me.txt_BookName.Text <> "" Then
+            ' Refused when Sassu() reaches Seigen(); with a limit of 3, a third existing
+            ' reservation blocks the fourth.
+            If Sassu() >= Seigen() Then
+
+                If School_Mode = 0 Then
+                    Call MessageBox.Show("よやくできる本のかずをこえています", "よやくエラー", MessageBoxButtons.OK, MessageBoxIcon.Error) 'デフォルトの設定でメッセージを表示する
+                Else
+                    Call MessageBox.Show("予約されている可能冊数を超過しています", "予約エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                End If
+
+                txt_Code.Focus()
+                Exit Function
+            End If
+            YoyakuAdd(SeitoNo, BookCode)
+            txt_Code.Focus()
+        Else
+            '予約の確認
+            tblYoyaku.Rows.Clear()
+            '予約情報をTable（tblYoyaku）へ読み込む
+
+            Dim Sql As String
+
+            ' With "1", personal columns come back as '******'; the GROUP BY still lists the real
+            ' columns.
+            If Flg_Yayakumei = "1" Then
+                Sql = "SELECT Ｔ＿予約.予約日, "
+                Sql &= "Ｔ＿予約.ID, "
+                Sql &= "('******')AS 利用者番号, "
+                Sql &= "('******')AS 利用者氏名, "
+                Sql &= "('******')AS 利用者, "
+                Sql &= "'' AS 請求番号, "
+                Sql &= "Ｔ＿図書詳細.書名, "
+                Sql &= "(@ImagePath + 'Delete.jpg') AS 取消, "
+                Sql &= "('******')AS ふりがな, "
+                Sql &= "('**')AS 性別 "
+                Sql &= "FROM (Ｔ＿図書 INNER JOIN "
+                Sql &= "(Ｔ＿予約 LEFT JOIN Ｔ＿利用者 ON Ｔ＿予約.生徒番号 = Ｔ＿利用者.利用者番号) ON Ｔ＿図書.ID = Ｔ＿予約.ID) "
+                Sql &= "INNER JOIN Ｔ＿図書詳細 ON Ｔ＿予約.ID = Ｔ＿図書詳細.ID "
+                ' The WHERE on Ｔ＿利用者 drops reservations with no matching user, so the LEFT JOIN
+                ' acts as an inner join here.
+                Sql &= "WHERE Ｔ＿利用者.利用者番号=" & CStr(SeitoNo) & " "
+                Sql &= "GROUP BY Ｔ＿予約.予約日, "
+                Sql &= "Ｔ＿予約.ID, "
+                Sql &= "Ｔ＿利用者.利用者番号, "
+                Sql &= "Ｔ＿利用者.利用者氏名, "
+                Sql &= "Ｔ＿利用者.利用者, "
+                Sql &= "Ｔ＿図書詳細.書名, "
+                Sql &= "Ｔ＿利用者.ふりがな, "
+                Sql &= "Ｔ＿利用者.性別 "
+                ' Newest reservations first; reservations made at the same time are ordered by
+                ' book ID.
+                Sql &= "ORDER BY Ｔ＿予約.予約日 DESC, "
+                Sql &= "Ｔ＿予約.ID ASC "
+            Else
+                '黒塗りではない
+                Sql = "SELECT Ｔ＿予約.予約日, "
+                Sql &= "Ｔ＿予約.ID, "
+                Sql &= "Ｔ＿利用者.利用者番号, "
+                Sql &= "ISNULL(Ｔ＿利用者.利用者氏名,'') As 利用者氏名, "
+                Sql &= "ISNULL(Ｔ＿利用者.利用者,'') AS 利用者, "
+                Sql &= "'' AS 請求番号, "
+                Sql &= "ISNULL(Ｔ＿図書詳細.書名,'')AS 書名, "
+                Sql &= "(@ImagePath + 'Delete.jpg') AS 取消, "
+                Sql &= "ISNULL(Ｔ＿利用者.ふりがな,'')AS ふりがな, "
+                Sql &= "Ｔ＿利用者.性別 "
+                Sql &= "FROM (Ｔ＿図書 INNER JOIN "
+                Sql &= "(Ｔ＿予約 LEFT JOIN Ｔ＿利用者 ON Ｔ＿予約.生徒番号 = Ｔ＿利用者.利用者番号) ON Ｔ＿図書.ID = Ｔ＿予約.ID) "
+                Sql &= "INNER JOIN Ｔ＿図書詳細 ON Ｔ＿予約.ID = Ｔ＿図書詳細.ID "
+                Sql &= "WHERE Ｔ＿利用者.利用者番号=" & CStr(SeitoNo) & " "
+                Sql &= "GROUP BY Ｔ＿予約.予約日, "
+                Sql &= "Ｔ＿予約.ID, "
+                Sql &= "Ｔ＿利用者.利用者番号, "
+                Sql &= "Ｔ＿利用者.利用者氏名, "
+                Sql &= "Ｔ＿利用者.利用者, "
+                Sql &= "Ｔ＿図書詳細.書名, "
+                Sql &= "Ｔ＿利用者.ふりがな, "
+                Sql &= "Ｔ＿利用者.性別 "
+                Sql &= "ORDER BY Ｔ＿予約.予約日 DESC, "
+                Sql &= "Ｔ＿予約.ID ASC "
+            End If
+
+            Try
+                oConn.ConnectionString = Connection
+                oCommand.Connection = oConn
+                oCommand.CommandText = Sql
+                oCommand.Parameters.Clear()
+                ' Appending "" turns Nothing into "", so the parameter never gets a null value.
+                oCommand.Parameters.AddWithValue("@ImagePath", ImagePath & "")
+                oConn.Open()
+                oDataReader = oCommand.ExecuteReader()
+
+                Dim furigana As String
+
+                '読込正常
+                Do Until oDataReader.Read = False
+
+                    furigana = ""
+                    Select Case School_Mode
+
+                        Case 0
+                            ' ふりがな arrives as '' rather than DBNull when unmasked, so the empty
+                            ' check is the one that falls back to 利用者氏名.
+                            If oDataReader("ふりがな") Is DBNull.Value Then
+                                'NULLの場合、利用者氏名で処理
+                                furigana = CType(oDataReader("利用者氏名"), String).ToString
+                            ElseIf oDataReader("ふりがな") = "" Then
+                                'NULLの場合、利用者氏名で処理
+                                furigana = CType(oDataReader("利用者氏名"), String).ToString
+                            Else
+                                furigana = oDataReader("ふりがな")
+                                ' Widening first means half-width katakana also ends up as
+                                ' full-width hiragana after the next conversion.
+                                furigana = StrConv(furigana, VbStrConv.Wide) '全角変換
+                                furigana = StrConv(furigana, VbStrConv.Hiragana) 'ひらがな変換
+                            End If
+                        Case Else
+                            ' In the masked query 利用者氏名 is '******', so the masking carries into
+                            ' this column.
+                            furigana = CType(oDataReader("利用者氏名"), String).ToString
+                    End Select
+
+                    If oDataReader("請求番号") Is DBNull.Value Then
+                        If oDataReader("ふりがな") Is DBNull.Value Then
+                            'NULLの場合、利用者番号で処理
+                            tblYoyaku.Rows.Add(New Object() {False, _
+                                                            CDate(oDataReader("予約日")), _
+                                                            CInt(oDataReader("ID")), _
+                                                            CStr(oDataReader("書名")), _
+                                                            "", _
+                                                            CStr(oDataReader("利用者番号")), _
+                                                            furigana, _
+                                                            CStr(oDataReader("利用者")), _
+                                                            ImagePath + "Delete.jpg", _
+                                                            False, _
+                                                            "", _
+                                                            CStr(oDataReader("性別"))})
+                            tblYoyaku.AcceptChanges()
+                        Else
+                            tblYoyaku.Rows.Add(New Object() {False, _
+                                                            CDate(oDataReader("予約日")), _
+                                                            CInt(oDataReader("ID")), _
+                                                            CStr(oDataReader("書名")), _
+                                                            "", _
+                                                            CStr(oDataReader("利用者番号")), _
+                                                            CStr(oDataReader("利用者氏名")), _
+                                                            CStr(oDataReader("利用者")), _
+                                                            ImagePath + "Delete.jpg", _
+                                                            False, _
+                                                            furigana, _
+                                                            CStr(oDataReader("性別"))})
+                            tblYoyaku.AcceptChanges()
+                        End If
+
+                    Else
+
+                        If oDataReader("ふりがな") Is DBNull.Value Then
+                            'NULLの場合、利用者番号で処理
+                            tblYoyaku.Rows.Add(New Object() {False, _
+                                                            CDate(oDataReader("予約日")), _
+                                                            CInt(oDataReader("ID")), _
+                                                            CStr(oDataReader("書名")), _
+                                                            CStr(oDataReader("請求番号")), _
+                                                            CStr(oDataReader("利用者番号")), _
+                                                            furigana, _
+                                                            CStr(oDataReader("利用者")), _
+                                                            ImagePath + "Delete.jpg", _
+                                                            False, _
+                                                            "", _
+                                                            CStr(oDataReader("性別"))})
+                            tblYoyaku.AcceptChanges()
+                        Else
+                            ' Column order must match tblYoyaku: YoyakuAdd reads index 2 as the
+                            ' book ID and index 5 as the user number for its duplicate check.
+                            tblYoyaku.Rows.Add(New Object() {False, _
+                                                            CDate(oDataReader("予約日")), _
+                                                            CInt(oDataReader("ID")), _
+                                                            CStr(oDataReader("書名")), _
+                                                            CStr(oDataReader("請求番号")), _
+                                                            CStr(oDataReader("利用者番号")), _
+                                                            furigana, _
+                                                            CStr(oDataReader("利用者")), _
+                                                            ImagePath + "Delete.jpg", _
+                                                            False, _
+                                                            furigana, _
+                                                            CStr(oDataReader("性別"))})
+                            tblYoyaku.AcceptChanges()
+                        End If
+
+                    End If
+
+                Loop
+            Catch ex As Exception
+                ' The full exception text is shown, then the reader and connection are closed and
+                ' the list stays as far as it was filled.
+                Call MessageBox.Show(ex.ToString())
+                If Not (oDataReader Is Nothing) Then
+                    oDataReader.Close()
+                End If
+                If Not (oConn Is Nothing) Then
+                    oConn.Close()
+                End If
+                Exit Function
+            Finally
+                If Not (oDataReader Is Nothing) Then
+                    oDataReader.Close()
+                End If
+                If Not (oConn Is Nothing) Then
+                    oConn.Close()
+                End If
+            End Try
+
+        End If
+
+        txt_Code.Focus()
+
+    End Function
+#End Region
+
+End Class
