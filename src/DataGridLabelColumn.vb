@@ -52,7 +52,7 @@ Public Class DataGridLabelColumn
     Protected Overrides Sub Paint(ByVal g As System.Drawing.Graphics, ByVal bounds As System.Drawing.Rectangle, ByVal source As System.Windows.Forms.CurrencyManager, ByVal rowNum As Integer, ByVal backBrush As System.Drawing.Brush, ByVal foreBrush As System.Drawing.Brush, _
     ByVal alignToRight As Boolean)
         ''値を書く文字列を決定する
-        Dim str As String = Me.GetText(Me.GetColumnValueAtRow(source, rowNum))
+        Dim str As String = If(IsDBNull(Me.GetColumnValueAtRow(source, rowNum)), Me.NullText, Strings.Format(Me.GetColumnValueAtRow(source, rowNum), Me.Format))
         ''StringFormatの作成
         Dim sf As New System.Drawing.StringFormat()
         ''文字の配置を決定する
@@ -136,7 +136,7 @@ Public Class DataGridTextAlignColumn
     Protected Overrides Sub Paint(ByVal g As System.Drawing.Graphics, ByVal bounds As System.Drawing.Rectangle, ByVal source As System.Windows.Forms.CurrencyManager, ByVal rowNum As Integer, ByVal backBrush As System.Drawing.Brush, ByVal foreBrush As System.Drawing.Brush, _
     ByVal alignToRight As Boolean)
         ''値を書く文字列を決定する
-        Dim str As String = Me.GetText(Me.GetColumnValueAtRow(source, rowNum))
+        Dim str As String = If(IsDBNull(Me.GetColumnValueAtRow(source, rowNum)), Me.NullText, Strings.Format(Me.GetColumnValueAtRow(source, rowNum), Me.Format))
         ''StringFormatの作成
         Dim sf As New System.Drawing.StringFormat()
         ''文字の配置を決定する
@@ -224,7 +224,7 @@ Public Class DataGridTextBoxColumnEx
     ''' </summary>
     Protected Overrides Sub Paint(ByVal g As System.Drawing.Graphics, ByVal bounds As System.Drawing.Rectangle, ByVal source As System.Windows.Forms.CurrencyManager, ByVal rowNum As Integer, ByVal backBrush As System.Drawing.Brush, ByVal foreBrush As System.Drawing.Brush, ByVal alignToRight As Boolean)
         ''値を書く文字列を決定する
-        Dim str As String = Me.GetText(Me.GetColumnValueAtRow(source, rowNum))
+        Dim str As String = If(IsDBNull(Me.GetColumnValueAtRow(source, rowNum)), Me.NullText, Strings.Format(Me.GetColumnValueAtRow(source, rowNum), Me.Format))
         ''StringFormatの作成
         Dim sf As New System.Drawing.StringFormat()
         ''文字の配置を決定する

@@ -48,7 +48,8 @@ Partial Public Class Form1
 
 
         KensakuFILENAME = Application.StartupPath & "\Database\" & "NarabikaeKensaku.xml"
-        ImagePath = Application.StartupPath & "\Images\"   'よみこみ
+        ImagePath = (Application.StartupPath & "\Images\").Replace("\", "/")   'よみこみ
+        Connection = MC.Str.GetServerConnection()
         ImagePath2 = Application.StartupPath & "\Images\" 'よみこみ
         ' LOCAL_MSG must be filled before CreateStyle, which takes the column headers from indexes
         ' 2 to 6.
@@ -541,7 +542,7 @@ Partial Public Class Form1
         Back_Set(1)
     End Sub
 
-    Private Sub pl_name_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs) Handles pl_name.MouseLeave
+    Private Sub pl_name_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs) Handles pl_name.MouseLeave, pl_Keyword.MouseLeave, Label6.MouseLeave
         Call Back_Clear()
     End Sub
 
@@ -607,6 +608,17 @@ Partial Public Class Form1
 
     Private Sub Label3_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs) Handles Label3.MouseLeave
         Call Back_Clear()
+    End Sub
+
+    Private Sub txt_KeyWord_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles txt_KeyWord.GotFocus
+        forcurs = 4
+        nMouseForcus = 4
+        Back_Set(0)
+    End Sub
+
+    Private Sub pl_Keyword_MouseEnter(ByVal sender As Object, ByVal e As System.EventArgs) Handles pl_Keyword.MouseEnter, txt_KeyWord.MouseEnter, Label6.MouseEnter
+        nMouseForcus = 4
+        Back_Set(1)
     End Sub
 
     ''' <summary>

@@ -517,7 +517,7 @@ ByVal e As System.EventArgs _
 
         Dim s_sql As String
         s_sql = SqlWhere()
-        hairetsu = getDataCount(s_sql)
+        hairetsu = frm_13_Search.getDataCount(s_sql, Connection)
         Rec_Count = hairetsu
 
         If hairetsu = 0 Then
@@ -525,7 +525,7 @@ ByVal e As System.EventArgs _
             Dim buf As String = ""
             Call CreateGrid_editingList(s_sql) 'Try.16.02.21
         ElseIf Rec_Count < 1000 Then
-            Call getData(s_sql)
+            Call frm_13_Search.getData(s_sql, Connection, Rec_Count)
             Call CreateGrid_editingList(s_sql) 'Try.16.02.21
         Else
             Me.Cursor = Cursors.WaitCursor

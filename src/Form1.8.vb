@@ -364,4 +364,77 @@ Partial Public Class Form1
         End If
     End Function
 
+    '------------------------------------------
+    'ならびじゅんのコンボボックスに項目を追加する
+    '------------------------------------------
+    Private Sub CreateComboItem(ByVal Obj As ComboBox)
+        Obj.Items.Clear()
+        Obj.Items.Add("")
+        Obj.Items.Add("本のなまえ")
+        Obj.Items.Add("かいたひと")
+        Obj.Items.Add("ぶんるい")
+        Obj.SelectedIndex = 0
+    End Sub
+
+    '------------------------------------------
+    'きめる：えらんだならびじゅんを NarabikaeKensaku.xml に書いて、さがしなおす
+    '------------------------------------------
+    Private Sub but_Decision_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles but_Decision.Click
+        Dim KeyList As New ArrayList
+        For Each cob As ComboBox In New ComboBox() {cob_Narabi1, cob_Narabi2, cob_Narabi3}
+            Dim FLDNAME As String = Replace(Replace(Replace(cob.Text, "本のなまえ", "書名"), "かいたひと", "著者名"), "ぶんるい", "請求番号")
+            If FLDNAME <> "" And Not KeyList.Contains(FLDNAME) Then KeyList.Add(FLDNAME)
+        Next
+
+        Dim xmlWR As New XmlTextWriter(KensakuFILENAME, System.Text.Encoding.UTF8)
+        xmlWR.Formatting = Formatting.Indented
+        xmlWR.WriteStartElement("NarabikaeKensaku")
+        For Each FLDNAME As String In KeyList
+            xmlWR.WriteElementString("Personal1", FLDNAME)
+        Next
+        xmlWR.WriteEndElement()
+        xmlWR.Close()
+
+        Call M_Serach_Click(sender, e)
+    End Sub
+
+    '------------------------------------------
+    'よやく・ないようのれつをクリックしたとき（frm_14_Search とおなじ）
+    '------------------------------------------
+    Private Sub Grid_Search_CurrentCellChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Grid_Search.CurrentCellChanged
+        If tblSearch.Rows.Count <= Grid_Search.CurrentCell.RowNumber Then Exit Sub
+        Dim Row As DataRow = tblSearch.Rows(Grid_Search.CurrentCell.RowNumber)
+        Grid_Search.CaptionText = "本のかず　-　[ " & Format(Grid_Search.CurrentCell.RowNumber + 1, "#,###") & " / " & Format(tblSearch.Rows.Count, "#,###") & " ] " & CStr(Row.Item("書名"))
+
+        Select Case tblStyle.GridColumnStyles(Grid_Search.CurrentCell.ColumnNumber).MappingName
+            Case "予約"
+                If InStr(Row.Item("詳細"), "Zoom_3.bmp") > 0 Or InStr(Row.Item("詳細"), "Zoom_2.bmp") > 0 Or InStr(Row.Item("詳細"), "Zoom_1.bmp") > 0 Then
+                    MessageBox.Show("よやくできません。", "よやくエラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                Else
+                    Dim frm2 As New frm_Etc_Yoyaku
+                    frm2.OwnerFormName = Me.Name
+                    frm2.txt_BookID = CStr(Row.Item("ID"))
+                    frm2.lbl_BookCode.Text = "蔵書番号"
+                    frm2.lbl_BookCode1.Text = CStr(Row.Item("ID"))
+                    frm2.ShowDialog()
+                End If
+            Case "詳細"
+                Dim frm3 As New frm_Etc_BookID_Detail
+                frm3.OwnerFormName = Me.Name
+                frm3.txt_BookID = CStr(Row.Item("ID"))
+                frm3.ShowDialog()
+            Case Else
+                Exit Sub
+        End Select
+
+        ' CurrentCellChanged only fires on a change. Parking on column 0 lets the next click
+        ' on the same icon fire it again.
+        Grid_Search.CurrentCell = New DataGridCell(Grid_Search.CurrentCell.RowNumber, 0)
+    End Sub
+
+    'もどる
+    Private Sub M_Button51_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles M_Button51.Click
+        Me.Close()
+    End Sub
+
 End Class

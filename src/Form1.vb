@@ -152,7 +152,7 @@ Partial Public Class Form1
     ''' VB takes the upper bound, not the count, so SearchKey(8) holds nine entries with indices 0
     ''' to 8.
     ''' </summary>
-    Friend SearchKey(8) As Rec_Search
+    Friend SearchKey(8) As frm_13_Search.Rec_Search
     Private Connection As String
     Private VerticalScrollBarWidth As Integer
     ''' <summary>

@@ -102,12 +102,16 @@ Public Class frm_00_MDI
         Dim sysMenu As IntPtr
         ' bRevert 0 returns the window's own copy of the system menu, so the removal applies to
         ' this window.
-        sysMenu = GetSystemMenu(Me.Handle, 0)
         Dim ret As Integer
+        Try
+            sysMenu = GetSystemMenu(Me.Handle, 0)
 
-        ' With the Restore command removed, MaximizeBox off and the window maximized, the user has
-        ' no menu command that takes the window back to normal size.
-        ret = RemoveMenu(sysMenu, SC_RESTORE, MF_BYCOMMAND)     '最小化選択時の矩形表示
+            ' With the Restore command removed, MaximizeBox off and the window maximized, the user has
+            ' no menu command that takes the window back to normal size.
+            ret = RemoveMenu(sysMenu, SC_RESTORE, MF_BYCOMMAND)     '最小化選択時の矩形表示
+        Catch ex As DllNotFoundException
+            ' user32 exists only on Windows; elsewhere the system menu stays as it is.
+        End Try
 
 
         Dim intWork As Integer

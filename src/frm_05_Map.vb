@@ -125,7 +125,7 @@ Public Class frm_05_Map
         Local_Msg_Set()
 
         ' The route is drawn over this file's image, not the designer image.
-        PB_Map.Image = Image.FromFile(Application.StartupPath & "\Bitmap\map_1024.bmp")
+        PB_Map.Image = Image.FromFile(Application.StartupPath & "/Bitmap/map_1024.bmp")
         ' The route points must be loaded before Set_Map can run.
         GetPointData()
 
@@ -182,7 +182,7 @@ Public Class frm_05_Map
             PB_Map.Image = Nothing
         End If
 
-        PB_Map.Image = Image.FromFile(Application.StartupPath & "\Bitmap\map_1024.bmp")
+        PB_Map.Image = Image.FromFile(Application.StartupPath & "/Bitmap/map_1024.bmp")
 
     End Sub
 
@@ -495,11 +495,11 @@ Public Class frm_05_Map
         ' Each finished lap starts the blinking pictures and the sound. This happens again on
         ' every lookup of a pupil with a lap done.
         If Val(WK_Kaisu) >= 1 Then
-            PB_1.Image = Image.FromFile(Application.StartupPath & "\images\Ok_Chr1.jpg")
-            PB_2.Image = Image.FromFile(Application.StartupPath & "\images\Ok_Chr2.jpg")
-            PB_3.Image = Image.FromFile(Application.StartupPath & "\images\Ok_Chr2.jpg")
-            PB_4.Image = Image.FromFile(Application.StartupPath & "\images\Ok_Chr2.jpg")
-            PB_5.Image = Image.FromFile(Application.StartupPath & "\images\Ok_Chr2.jpg")
+            PB_1.Image = Image.FromFile(Application.StartupPath & "/images/Ok_Chr1.jpg")
+            PB_2.Image = Image.FromFile(Application.StartupPath & "/images/Ok_Chr2.jpg")
+            PB_3.Image = Image.FromFile(Application.StartupPath & "/images/Ok_Chr2.jpg")
+            PB_4.Image = Image.FromFile(Application.StartupPath & "/images/Ok_Chr2.jpg")
+            PB_5.Image = Image.FromFile(Application.StartupPath & "/images/Ok_Chr2.jpg")
 
             ' Each set of pictures stays up for 500 ms.
             Timer1.Interval = 500
@@ -1149,7 +1149,11 @@ Public Class frm_05_Map
 
         ' SND_ASYNC returns at once, so the form keeps responding while the sound plays. The
         ' return value is not checked.
-        p = PlaySound(Application.StartupPath & "\Wave\SpWave2.WAV", 0, SND_ASYNC)
+        Try
+            p = PlaySound(Application.StartupPath & "\Wave\SpWave2.WAV", 0, SND_ASYNC)
+        Catch ex As DllNotFoundException
+            ' winmm exists only on Windows; elsewhere the lap is finished without the sound.
+        End Try
 
 
     End Sub
@@ -1179,85 +1183,85 @@ Public Class frm_05_Map
         Select Case WK_Point
             Case 1
                 XlsReportCtrl1.Page.Begin("世界旅行1", "1")
-                PictureBox1.Image = Image.FromFile(Application.StartupPath & "\Report\map01.jpg")
+                PictureBox1.Image = Image.FromFile(Application.StartupPath & "/Report/map01.jpg")
 
             Case 2
                 XlsReportCtrl1.Page.Begin("世界旅行2", "1")
-                PictureBox1.Image = Image.FromFile(Application.StartupPath & "\Report\map02.jpg")
+                PictureBox1.Image = Image.FromFile(Application.StartupPath & "/Report/map02.jpg")
 
             Case 3
                 XlsReportCtrl1.Page.Begin("世界旅行3", "1")
-                PictureBox1.Image = Image.FromFile(Application.StartupPath & "\Report\map03.jpg")
+                PictureBox1.Image = Image.FromFile(Application.StartupPath & "/Report/map03.jpg")
 
             Case 4
                 XlsReportCtrl1.Page.Begin("世界旅行4", "1")
-                PictureBox1.Image = Image.FromFile(Application.StartupPath & "\Report\map04.jpg")
+                PictureBox1.Image = Image.FromFile(Application.StartupPath & "/Report/map04.jpg")
 
             Case 5
                 XlsReportCtrl1.Page.Begin("世界旅行5", "1")
-                PictureBox1.Image = Image.FromFile(Application.StartupPath & "\Report\map05.jpg")
+                PictureBox1.Image = Image.FromFile(Application.StartupPath & "/Report/map05.jpg")
 
             Case 6
                 XlsReportCtrl1.Page.Begin("世界旅行6", "1")
-                PictureBox1.Image = Image.FromFile(Application.StartupPath & "\Report\map06.jpg")
+                PictureBox1.Image = Image.FromFile(Application.StartupPath & "/Report/map06.jpg")
 
             Case 7
                 XlsReportCtrl1.Page.Begin("世界旅行7", "1")
-                PictureBox1.Image = Image.FromFile(Application.StartupPath & "\Report\map07.jpg")
+                PictureBox1.Image = Image.FromFile(Application.StartupPath & "/Report/map07.jpg")
 
             Case 8
                 XlsReportCtrl1.Page.Begin("世界旅行8", "1")
-                PictureBox1.Image = Image.FromFile(Application.StartupPath & "\Report\map08.jpg")
+                PictureBox1.Image = Image.FromFile(Application.StartupPath & "/Report/map08.jpg")
 
             Case 9
                 XlsReportCtrl1.Page.Begin("世界旅行9", "1")
-                PictureBox1.Image = Image.FromFile(Application.StartupPath & "\Report\map09.jpg")
+                PictureBox1.Image = Image.FromFile(Application.StartupPath & "/Report/map09.jpg")
 
             Case 10
                 XlsReportCtrl1.Page.Begin("世界旅行10", "1")
-                PictureBox1.Image = Image.FromFile(Application.StartupPath & "\Report\map10.jpg")
+                PictureBox1.Image = Image.FromFile(Application.StartupPath & "/Report/map10.jpg")
 
             Case 11
                 XlsReportCtrl1.Page.Begin("世界旅行11", "1")
-                PictureBox1.Image = Image.FromFile(Application.StartupPath & "\Report\map11.jpg")
+                PictureBox1.Image = Image.FromFile(Application.StartupPath & "/Report/map11.jpg")
 
             Case 12
                 XlsReportCtrl1.Page.Begin("世界旅行12", "1")
-                PictureBox1.Image = Image.FromFile(Application.StartupPath & "\Report\map12.jpg")
+                PictureBox1.Image = Image.FromFile(Application.StartupPath & "/Report/map12.jpg")
 
             Case 13
                 XlsReportCtrl1.Page.Begin("世界旅行13", "1")
-                PictureBox1.Image = Image.FromFile(Application.StartupPath & "\Report\map13.jpg")
+                PictureBox1.Image = Image.FromFile(Application.StartupPath & "/Report/map13.jpg")
 
             Case 14
                 XlsReportCtrl1.Page.Begin("世界旅行14", "1")
-                PictureBox1.Image = Image.FromFile(Application.StartupPath & "\Report\map14.jpg")
+                PictureBox1.Image = Image.FromFile(Application.StartupPath & "/Report/map14.jpg")
 
             Case 15
                 XlsReportCtrl1.Page.Begin("世界旅行15", "1")
-                PictureBox1.Image = Image.FromFile(Application.StartupPath & "\Report\map15.jpg")
+                PictureBox1.Image = Image.FromFile(Application.StartupPath & "/Report/map15.jpg")
 
             Case 16
                 XlsReportCtrl1.Page.Begin("世界旅行16", "1")
-                PictureBox1.Image = Image.FromFile(Application.StartupPath & "\Report\map16.jpg")
+                PictureBox1.Image = Image.FromFile(Application.StartupPath & "/Report/map16.jpg")
 
             Case 17
                 XlsReportCtrl1.Page.Begin("世界旅行17", "1")
-                PictureBox1.Image = Image.FromFile(Application.StartupPath & "\Report\map17.jpg")
+                PictureBox1.Image = Image.FromFile(Application.StartupPath & "/Report/map17.jpg")
 
             Case 18
                 XlsReportCtrl1.Page.Begin("世界旅行18", "1")
-                PictureBox1.Image = Image.FromFile(Application.StartupPath & "\Report\map18.jpg")
+                PictureBox1.Image = Image.FromFile(Application.StartupPath & "/Report/map18.jpg")
 
             Case 19
                 XlsReportCtrl1.Page.Begin("世界旅行19", "1")
-                PictureBox1.Image = Image.FromFile(Application.StartupPath & "\Report\map19.jpg")
+                PictureBox1.Image = Image.FromFile(Application.StartupPath & "/Report/map19.jpg")
 
             ' Set_Map leaves WK_Point between 0 and 19. A 0 after a finished lap means the full
             ' route, so it shares the last sheet and map image.
             Case 20, 0
                 XlsReportCtrl1.Page.Begin("世界旅行20", "1")
-                PictureBox1.Image = Image.FromFile(Application.StartupPath & "\Report\map20.jpg")
+                PictureBox1.Image = Image.FromFile(Application.StartupPath & "/Report/map20.jpg")
 
         End Select
 
@@ -1334,7 +1338,7 @@ Public Class frm_05_Map
             PB_Map.Image = Nothing
         End If
 
-        PB_Map.Image = Image.FromFile(Application.StartupPath & "\Bitmap\map_1024.bmp")
+        PB_Map.Image = Image.FromFile(Application.StartupPath & "/Bitmap/map_1024.bmp")
 
     End Sub
 

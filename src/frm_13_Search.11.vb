@@ -40,7 +40,7 @@ Partial Public Class frm_13_Search
 #End Region
 
 #Region "レコード件数の取得"
-    Private Function getDataCount(ByVal sWhere As String) As Integer
+    Friend Shared Function getDataCount(ByVal sWhere As String, ByVal Connection As String) As Integer
         Dim con As SqlConnection = New SqlConnection
         Dim cmd As SqlCommand = New SqlCommand
         Dim SQL As String
@@ -98,7 +98,7 @@ Partial Public Class frm_13_Search
 #End Region
 
 #Region "全レコード取得"
-    Private Function getData(ByVal sWhere As String) As Integer
+    Friend Shared Function getData(ByVal sWhere As String, ByVal Connection As String, ByVal Rec_Count As Integer) As Integer
         Dim con As SqlConnection = New SqlConnection
         Dim cmd As SqlCommand = New SqlCommand
         Dim dr As SqlDataReader

@@ -143,7 +143,7 @@ Partial Public Class frm_13_Search
                 End If
 
             ElseIf x = tblSearch.Columns.Count - 3 Then
-                Dim movedt As New frm_Etc_BookID_Detail3
+                Dim movedt As New frm_Etc_BookID_Detail2
 
 
                 movedt.StartPosition = FormStartPosition.CenterScreen

@@ -164,7 +164,7 @@ Partial Public Class frm_13_Search
         '-------------------------------------------------------------------
         'レコード数を取得する．
         '-------------------------------------------------------------------
-        Rec_Count_Read = getDataCount(SQL_sentence)
+        Rec_Count_Read = getDataCount(SQL_sentence, Connection)
         Rec_Count = Rec_Count_Read
 
         If Rec_Count_Read = 0 Then
@@ -180,7 +180,7 @@ Partial Public Class frm_13_Search
             'レコード数が1000件未満だったらデータを取得
             '-------------------------------------------------------------------
             If Rec_Count < 1000 Then
-                getData(SQL_sentence)
+                getData(SQL_sentence, Connection, Rec_Count)
             Else
                 Me.Cursor = Cursors.WaitCursor
             End If

@@ -10,7 +10,6 @@ Partial Public Class frm_21_Rental
     '「BaseInfo」クラスのデータを参照する変数
     '「LOCAL_MSG」クラスのデータを参照する変数
 
-    Private Declare Function PlaySound Lib "winmm.dll" Alias "PlaySoundA" (ByVal lpszName As String, ByVal hModule As Integer, ByVal dwFlags As Integer) As Integer
 
     '---------------------------------------------------------------
     ' 関数名 Henkyakus
@@ -175,7 +174,11 @@ Partial Public Class frm_21_Rental
 
                 ' Flag 1 plays the sound asynchronously, so the screen keeps responding while
                 ' it plays.
-                Call PlaySound(strPath, 0, 1)
+                Try
+                    Call PlaySound(strPath, 0, 1)
+                Catch ex As DllNotFoundException
+                    'winmm.dll の無い環境では音を鳴らさない
+                End Try
                 Exit Sub
             Case 3
                 Mssage.BackColor = System.Drawing.Color.LightYellow
@@ -186,7 +189,11 @@ Partial Public Class frm_21_Rental
                 Dim strPath As String
                 strPath = Application.StartupPath & "\Wave\SpWave3.WAV"
 
-                Call PlaySound(strPath, 0, 1)
+                Try
+                    Call PlaySound(strPath, 0, 1)
+                Catch ex As DllNotFoundException
+                    'winmm.dll の無い環境では音を鳴らさない
+                End Try
                 Exit Sub
             Case 4
                 Mssage.BackColor = System.Drawing.Color.Transparent

@@ -776,6 +776,28 @@ Public Class frm_22_Rireki
 
     End Function
 
+    ''' -----------------------------------------------------------
+    ''' <summary>
+    '''     Jissekiメソッド
+    ''' </summary>
+    ''' <remarks>
+    '''     Book_No の貸出履歴を検索し、tblRireki に入れ直す
+    ''' </remarks>
+    ''' -----------------------------------------------------------
+    Private Sub Jisseki()
+        Dim intKensu As Int64
+
+        tblRireki.Rows.Clear()
+        DataTable_WK.Rows.Clear()
+        If Book_No = 0 Then Exit Sub
+
+        Call CreateRireki(Connection)
+        For intKensu = 0 To DataTable_WK.Rows.Count - 1
+            tblRireki.Rows.Add(DataTable_WK.Rows(intKensu).ItemArray())
+        Next
+        tblRireki.AcceptChanges()
+    End Sub
+
     ''' <summary>
     ''' Builds the loan-date condition from the period boxes. It returns "" when no condition
     ''' results, and the query builders then skip their extra AND clause.
@@ -1323,7 +1345,7 @@ Public Class frm_22_Rireki
 
                     ' Image.FromFile throws if the picture is missing from the images folder under
                     ' the start-up path.
-                    PB_BarcodeLogo1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "\images\イエローヘアブチペガサス.bmp")
+                    PB_BarcodeLogo1.Image = System.Drawing.Image.FromFile((Application.StartupPath & "\images\イエローヘアブチペガサス.bmp").Replace("\", "/"))
                 End If
             End If
         End If
@@ -1626,7 +1648,7 @@ Public Class frm_22_Rireki
                         LBL.Text = "この資料を借りた人数は、" & Format(tblRireki.Rows.Count, "#,##0") & "人です。"
                 End Select
 
-                PB_BarcodeLogo1.Image = System.Drawing.Image.FromFile(Application.StartupPath & "\images\イエローヘアブチペガサス.bmp")
+                PB_BarcodeLogo1.Image = System.Drawing.Image.FromFile((Application.StartupPath & "\images\イエローヘアブチペガサス.bmp").Replace("\", "/"))
             End If
         Else
             ' The start date is checked first, so focus goes to that box. The end date is not

@@ -524,7 +524,7 @@ Partial Public Class frm_25_Kojinn
                     End Select
                     ' Image.FromFile throws if the file is absent and keeps the file open while
                     ' the image is held.
-                    PB_BarcodeLogo1.Image = Image.FromFile(System.Windows.Forms.Application.StartupPath & "\images\" & "ムツツノブルーマイマイ.bmp")
+                    PB_BarcodeLogo1.Image = Image.FromFile((System.Windows.Forms.Application.StartupPath & "\images\" & "ムツツノブルーマイマイ.bmp").Replace("\", "/"))
                 End If
             End If
 
@@ -681,6 +681,24 @@ Partial Public Class frm_25_Kojinn
         Next
 
     End Function
+
+    ''' <summary>
+    ''' Runs the three history queries for Seito_No and puts their rows into tblKojinRireki, fresh on
+    ''' every call. Seito_No 0 (no user found) leaves the list empty.
+    ''' </summary>
+    Private Sub Jisseki()
+        Dim i As Long
+
+        tblKojinRireki.Rows.Clear()
+        DataTable_WK.Rows.Clear()
+        If Seito_No = 0 Then Exit Sub
+
+        Call CreateKojinRireki(Connection)
+        For i = 0 To DataTable_WK.Rows.Count - 1
+            tblKojinRireki.Rows.Add(DataTable_WK.Rows(i).ItemArray)
+        Next
+        tblKojinRireki.AcceptChanges()
+    End Sub
 
     'ホームからのUI条件よりWhere句を作成
     Private Function GetWhereTannin() As String
@@ -1143,7 +1161,7 @@ Partial Public Class frm_25_Kojinn
                         Case Else
                             LBL.Text = "あなたが借りた本は、" & Format(tblKojinRireki.Rows.Count, "#,##0") & "冊です。"
                     End Select
-                    PB_BarcodeLogo1.Image = Image.FromFile(System.Windows.Forms.Application.StartupPath & "\images\" & "ムツツノブルーマイマイ.bmp")
+                    PB_BarcodeLogo1.Image = Image.FromFile((System.Windows.Forms.Application.StartupPath & "\images\" & "ムツツノブルーマイマイ.bmp").Replace("\", "/"))
                 End If
 
 
@@ -1277,51 +1295,17 @@ Partial Public Class frm_25_Kojinn
                         LBL.Text = "あなたが借りた本は、" & Format(tblKojinRireki.Rows.Count, "#,##0") & "冊です。"
                 End Select
 
-                PB_BarcodeLogo1.Image = Image.FromFile(System.Windows.Forms.Application.StartupPath & "\images\" & "ムツツノブルーマイマイ.bmp")
+                PB_BarcodeLogo1.Image = Image.FromFile((System.Windows.Forms.Application.StartupPath & "\images\" & "ムツツノブルーマイマイ.bmp").Replace("\", "/"))
             End If
         End If
     End Sub
 
 
     ''' <summary>
-    ''' Reads CD有無 from the first row of Ｔ＿基本情報. With no row, the read of the column throws and the
-    ''' function returns False.
+    ''' CD有無 of Ｔ＿基本情報 (read in MC.Ctr).
     ''' </summary>
     Public Function GetCD_FLG() As Boolean
-
-        Dim Cn As New SqlClient.SqlConnection
-        Dim Com As New SqlClient.SqlCommand
-        Dim DR As SqlClient.SqlDataReader
-        Dim SQL As String
-
-        SQL = "SELECT CD有無 "
-        SQL = SQL & "FROM Ｔ＿基本情報"
-
-        Try
-            Cn.ConnectionString = Connection
-            Com.Connection = Cn
-            Com.CommandText = SQL
-            Cn.Open()
-            DR = Com.ExecuteReader
-            DR.Read()
-
-            If DR("CD有無") = 1 Then
-                GetCD_FLG = True
-            Else
-                GetCD_FLG = False
-            End If
-
-        Catch ex As Exception
-            Return False
-        Finally
-            If DR IsNot Nothing Then
-                DR.Close()
-            End If
-            If Cn IsNot Nothing Then
-                Cn.Close()
-            End If
-        End Try
-
+        Return MC.Ctr.GetCD_FLG()
     End Function
 
     ''' <summary>

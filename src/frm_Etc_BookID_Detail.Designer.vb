@@ -1,3 +1,4 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Class frm_Etc_BookID_Detail
     Inherits System.Windows.Forms.Form
 

@@ -51,6 +51,7 @@ Partial Public Class frm_Etc_Yoyaku
 		Me.LV_User = New System.Windows.Forms.ListView
 		Me.txt_Kigen = New MaskedBox.MaskedBox
 		Me.ToolTip1 = New System.Windows.Forms.ToolTip(Me.components)
+		Me.XlsReportCtrl1 = New VBReport.XlsReportCtrl.XlsReportCtrl
 		Me.GroupBox1.SuspendLayout()
 		Me.GroupBox2.SuspendLayout()
 		CType(Me.Grid_Yoyaku, System.ComponentModel.ISupportInitialize).BeginInit()

@@ -166,7 +166,7 @@ Partial Public Class frm_Etc_Yoyaku
 
         End If
 
-        ImagePath = Application.StartupPath & "\" & "Images" & "\"
+        ImagePath = (Application.StartupPath & "\" & "Images" & "\").Replace("\", "/")
 
         ' The grid headers read LOCAL_MSG, so the messages are loaded before CreateStyle.
         Local_Msg_Set()
@@ -297,6 +297,13 @@ Partial Public Class frm_Etc_Yoyaku
         textCol7.TextBox.Font = Me.Grid_Yoyaku.Font
         textCol7.ReadOnly = True
         tableStyle.GridColumnStyles.Add(textCol7)
+
+        Dim textCol8 As DataGridImageTextBoxColumn = New DataGridImageTextBoxColumn()
+        textCol8.HeaderText = LOCAL_MSG(8)
+        textCol8.MappingName = "取消"
+        textCol8.Width = 60
+        textCol8.ReadOnly = True
+        tableStyle.GridColumnStyles.Add(textCol8)
 
         tableStyle.AlternatingBackColor = Color.Lavender
         tableStyle.GridLineColor = Color.SlateGray

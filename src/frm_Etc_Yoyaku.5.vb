@@ -194,7 +194,7 @@ Partial Public Class frm_Etc_Yoyaku
         With Grid_Yoyaku.CurrentCell
             ' ColumnNumber counts grid columns while the offset counts table columns, so the two
             ' layouts must stay aligned.
-            If .ColumnNumber = tblYoyaku.Columns.Count - 5 Then  '他の列と区別していないがより確実な選択式に
+            If .ColumnNumber = Grid_Yoyaku.TableStyles(0).GridColumnStyles.Count - 1 Then  '他の列と区別していないがより確実な選択式に
                 Dim IntIDNo As Integer
                 Dim IntTanaNo As Double
                 Dim DatYoyaku_Day As DateTime
@@ -202,9 +202,9 @@ Partial Public Class frm_Etc_Yoyaku
                 ' All three values are read by offsets counted back from the table's column count.
                 ' Adding or removing any column moves all three, and the grid column test above
                 ' must move with them.
-                IntIDNo = tblYoyaku.Rows(Grid_Yoyaku.CurrentRowIndex).Item(tblYoyaku.Columns.Count - 13)
-                IntTanaNo = tblYoyaku.Rows(Grid_Yoyaku.CurrentRowIndex).Item(tblYoyaku.Columns.Count - 10)
-                DatYoyaku_Day = CDate(tblYoyaku.Rows(Grid_Yoyaku.CurrentRowIndex).Item(tblYoyaku.Columns.Count - 14))
+                IntIDNo = tblYoyaku.Rows(Grid_Yoyaku.CurrentRowIndex).Item("ID")
+                IntTanaNo = tblYoyaku.Rows(Grid_Yoyaku.CurrentRowIndex).Item("利用者番号")
+                DatYoyaku_Day = CDate(tblYoyaku.Rows(Grid_Yoyaku.CurrentRowIndex).Item("予約日"))
 
                 Dim StrMessageNoa As String
 

@@ -73,6 +73,7 @@ Partial Public Class frm_Etc_Yoyaku
                 oConn.Close()
             End If
         End Try
+        Call YoyakuRankAdd(SeitoNo, BookNo)
 
         txt_Code.Text = ""
         txt_Name.Text = ""
@@ -423,6 +424,159 @@ Partial Public Class frm_Etc_Yoyaku
         txt_Code.Focus()
 
     End Function
+#End Region
+
+#Region "表示文字の設定"
+    '画面の文字を学校の種類（Mode）にあわせる
+    Private Sub Local_Msg_Set()
+        If School_Mode = 0 Then
+            Me.Text = "よやく"
+            but_Close.Text = "もどる"
+
+            LOCAL_MSG(1) = "よやくしたひ"
+            LOCAL_MSG(2) = "本の" & "なまえ"
+            LOCAL_MSG(6) = "なまえ"
+            LOCAL_MSG(7) = "りようしゃ"
+            LOCAL_MSG(8) = "とりけし"
+        Else
+            Me.Text = "予約"
+            but_Close.Text = "戻る"
+
+            LOCAL_MSG(1) = "予約日"
+            LOCAL_MSG(2) = "書名"
+            LOCAL_MSG(6) = "利用者氏名"
+            LOCAL_MSG(7) = "利用者"
+            LOCAL_MSG(8) = "取消"
+        End If
+    End Sub
+#End Region
+
+#Region "帯出禁止・除籍・不明図書の確認"
+    '帯出禁止の本なら True
+    Private Function Kintai(ByVal IN_B_CODE As Double) As Boolean
+        Return BookFlag(IN_B_CODE, "帯出禁止フラグ")
+    End Function
+
+    '除籍された本なら True
+    Private Function Joseki(ByVal IN_B_CODE As Double) As Boolean
+        Return BookFlag(IN_B_CODE, "除籍フラグ")
+    End Function
+
+    '不明図書なら True
+    Private Function Fumei(ByVal IN_B_CODE As Double) As Boolean
+        Return BookFlag(IN_B_CODE, "不明図書フラグ")
+    End Function
+
+    '登録番号の本（Ｔ＿図書）のフラグが立っていれば True
+    Private Function BookFlag(ByVal IN_B_CODE As Double, ByVal FlagName As String) As Boolean
+        Dim oConn As New SqlConnection()
+        Dim oCommand As New SqlCommand()
+        Dim oSQL As String = "SELECT COUNT(*) FROM Ｔ＿図書 WHERE 登録番号=@BOOK_NO AND " & FlagName & "=1"
+
+        Try
+            oConn.ConnectionString = Connection
+            oCommand.Connection = oConn
+            oCommand.CommandText = oSQL
+            oCommand.Parameters.AddWithValue("@BOOK_NO", IN_B_CODE)
+            oConn.Open()
+            Return CInt(oCommand.ExecuteScalar()) > 0
+        Catch ex As Exception
+            MsgBox(ex.Message)
+        Finally
+            oConn.Close()
+        End Try
+    End Function
+#End Region
+
+#Region "なまえで利用者をさがす"
+    'なまえが変わったら前の候補を消す
+    Private Sub txt_Name_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles txt_Name.TextChanged
+        LV_User.Items.Clear()
+        Panel_User.Visible = False
+    End Sub
+
+    'Enter でなまえ（氏名・ふりがな）から利用者をさがし、候補を LV_User に出す
+    Private Sub txt_Name_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles txt_Name.KeyDown
+        If e.KeyCode <> Keys.Enter Or txt_Name.Text.Trim = "" Then Exit Sub
+
+        Dim oConn As New SqlConnection()
+        Dim oCommand As New SqlCommand()
+        Dim oDataReader As SqlDataReader = Nothing
+        Dim oSQL As String = "SELECT 利用者番号, ISNULL(利用者,'') AS 利用者, "
+        oSQL &= "CASE 性別 WHEN '1' THEN '男' WHEN '2' THEN '女' ELSE '' END AS 性別_男女, "
+        oSQL &= "ISNULL(利用者氏名,'') AS 利用者氏名 "
+        oSQL &= "FROM Ｔ＿利用者 "
+        oSQL &= "WHERE 利用者氏名 LIKE @NAME OR ふりがな LIKE @NAME "
+        oSQL &= "ORDER BY 利用者番号"
+
+        LV_User.Items.Clear()
+        Try
+            oConn.ConnectionString = Connection
+            oCommand.Connection = oConn
+            oCommand.CommandText = oSQL
+            oCommand.Parameters.AddWithValue("@NAME", "%" & txt_Name.Text.Trim & "%")
+            oConn.Open()
+            oDataReader = oCommand.ExecuteReader()
+            Do While oDataReader.Read()
+                Dim Item As New ListViewItem(CStr(oDataReader("利用者")))
+                Item.SubItems.Add(CStr(oDataReader("性別_男女")))
+                Item.SubItems.Add(CStr(oDataReader("利用者氏名")))
+                Item.SubItems.Add(CStr(oDataReader("利用者番号")))
+                LV_User.Items.Add(Item)
+            Loop
+        Catch ex As Exception
+            MsgBox(ex.Message)
+        Finally
+            If Not (oDataReader Is Nothing) Then
+                oDataReader.Close()
+            End If
+            oConn.Close()
+        End Try
+
+        If LV_User.Items.Count = 0 Then
+            If School_Mode = 0 Then
+                MessageBox.Show("ばんごうの人は、いません。", "入力エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Else
+                MessageBox.Show("該当する利用者が存在しません。", "入力エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            End If
+            Exit Sub
+        End If
+        'この後のフォームの KeyPress が先頭の候補を選び、LV_User へ移る
+        Panel_User.Visible = True
+        Panel_User.BringToFront()
+    End Sub
+
+    Private Sub LV_User_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles LV_User.Click
+        Call UserChoice()
+    End Sub
+
+    Private Sub LV_User_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles LV_User.KeyDown
+        If e.KeyCode = Keys.Enter Then
+            'フォームの KeyPress に利用者番号の検索をもう一度させない
+            e.SuppressKeyPress = True
+            Call UserChoice()
+        End If
+    End Sub
+
+    '選んだ利用者の番号で利用者検索（本があれば予約）
+    Private Sub UserChoice()
+        If LV_User.SelectedItems.Count = 0 Then Exit Sub
+        Dim UserNo As String = LV_User.SelectedItems(0).SubItems(3).Text
+        Panel_User.Visible = False
+        txt_UserCodeText = UserNo
+    End Sub
+
+    'キャンセル
+    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+        Panel_User.Visible = False
+        txt_Name.Focus()
+    End Sub
+
+    Private Sub Grid_Yoyaku_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles Grid_Yoyaku.GotFocus
+        If tblYoyaku.Rows.Count > 0 Then
+            Grid_Yoyaku.Select(Grid_Yoyaku.CurrentRowIndex)     '行選択
+        End If
+    End Sub
 #End Region
 
 End Class

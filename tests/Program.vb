@@ -1,0 +1,116 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Reflection
+
+''' <summary>
+''' Runs the program's forms as the program does, against the SQL Server stand-in started on a free
+''' port. Each test names its own database, which the stand-in creates from the schema and the sample
+''' rows on first use, so every test starts from the same data.
+''' </summary>
+Public Module Program
+
+    Private _server As Process
+    Private _port As Integer
+
+    Public ReadOnly Property Folder As String = AppDomain.CurrentDomain.BaseDirectory
+
+    ''' <summary>Writes SpJrConfig.xml beside the program: the shipped one with the given elements changed.</summary>
+    Public Sub Configure(ByVal database As String, ParamArray settings() As String)
+        StartServer()
+        Dim doc As New Xml.XmlDocument
+        doc.Load(Path.Combine(Folder, "..", "..", "src", "SpJrConfig.xml"))
+        Dim conn As String = "Data Source=127.0.0.1," & _port & ";Initial Catalog={0};User ID=sa;Password=sa;Pooling=false"
+        doc.DocumentElement("ServerConnection").InnerText = String.Format(conn, database)
+        doc.DocumentElement("KanendoConnection").InnerText = String.Format(conn, database & "Kanendo")
+        For i As Integer = 0 To settings.Length - 1 Step 2
+            doc.DocumentElement(settings(i)).InnerText = settings(i + 1)
+        Next
+        doc.Save(Path.Combine(Folder, "SpJrConfig.xml"))
+    End Sub
+
+    Private Sub StartServer()
+        If _server IsNot Nothing Then Return
+        Dim free As New TcpListener(IPAddress.Loopback, 0)
+        free.Start()
+        _port = CType(free.LocalEndpoint, IPEndPoint).Port
+        free.Stop()
+        Dim data As String = Path.Combine(Path.GetTempPath(), "tests-db-" & _port)
+        Directory.CreateDirectory(data)
+        Dim exe As String = Path.GetFullPath(Path.Combine(Folder, "..", "..", "stubs", "SqlServer", "bin", "SqlServer.exe"))
+        Dim info As New ProcessStartInfo("mono", String.Format("""{0}"" --port {1} --data ""{2}"" --schema ""{3}"" --sample ""{4}""",
+            exe, _port, data, Path.Combine(Folder, "Database", "Schema.sql"), Path.Combine(Folder, "Database", "SampleData.sql")))
+        info.UseShellExecute = False
+        info.RedirectStandardOutput = True
+        _server = Process.Start(info)
+        Do Until _server.StandardOutput.ReadLine().StartsWith("listening")
+        Loop
+        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() _server.Kill()
+    End Sub
+
+    ''' <summary>Runs SQL on the test's database and returns the first column of the first row.</summary>
+    Public Function Scalar(ByVal sql As String) As Object
+        Using cn As New SqlClient.SqlConnection(main.MC.Str.GetServerConnection())
+            cn.Open()
+            Return New SqlClient.SqlCommand(sql, cn).ExecuteScalar()
+        End Using
+    End Function
+
+    ''' <summary>The control of that name anywhere on the form.</summary>
+    Public Function Find(Of T As Control)(ByVal form As Control, ByVal name As String) As T
+        Return CType(form.Controls.Find(name, True).First(), T)
+    End Function
+
+    ''' <summary>Lets the form's queued events run.</summary>
+    Public Sub Pump()
+        For i As Integer = 1 To 5
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Runs an action that may show message boxes; each box is answered with the given result and
+    ''' its text is returned, in order.
+    ''' </summary>
+    Public Function Answering(ByVal action As Action, Optional ByVal result As DialogResult = DialogResult.OK) As List(Of String)
+        Dim texts As New List(Of String)
+        Dim timer As New Timer With {.Interval = 50}
+        AddHandler timer.Tick,
+            Sub()
+                For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
+                    If f.GetType().Name = "MessageBoxForm" AndAlso f.Visible Then
+                        texts.Add(CStr(f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f)))
+                        f.DialogResult = result
+                    End If
+                Next
+            End Sub
+        timer.Start()
+        Try
+            action()
+            Pump()
+        Finally
+            timer.Stop()
+            timer.Dispose()
+        End Try
+        Return texts
+    End Function
+
+    ''' <summary>Starts the program as Main does, without its message loop, and returns the MDI frame.</summary>
+    Public Function Start() As main.frm_00_MDI
+        Dim frame As New main.frm_00_MDI
+        frame.Show()
+        Pump()
+        Return frame
+    End Function
+
+    ''' <summary>Presses a menu button of the main menu and returns the MDI child it opened.</summary>
+    Public Function OpenFromMenu(ByVal frame As Form, ByVal button As String) As Form
+        Dim menu As Form = frame.MdiChildren.First(Function(f) TypeOf f Is main.frm_01_Main)
+        Dim before As Form() = frame.MdiChildren
+        Find(Of Button)(menu, button).PerformClick()
+        Pump()
+        Return frame.MdiChildren.Except(before).Single()
+    End Function
+
+End Module
