@@ -109,7 +109,7 @@ Public Class frm_00_MDI
             ' With the Restore command removed, MaximizeBox off and the window maximized, the user has
             ' no menu command that takes the window back to normal size.
             ret = RemoveMenu(sysMenu, SC_RESTORE, MF_BYCOMMAND)     '最小化選択時の矩形表示
-        Catch ex As DllNotFoundException
+        Catch ex As TypeLoadException
             ' user32 exists only on Windows; elsewhere the system menu stays as it is.
         End Try
 

@@ -1151,7 +1151,7 @@ Public Class frm_05_Map
         ' return value is not checked.
         Try
             p = PlaySound(Application.StartupPath & "\Wave\SpWave2.WAV", 0, SND_ASYNC)
-        Catch ex As DllNotFoundException
+        Catch ex As TypeLoadException
             ' winmm exists only on Windows; elsewhere the lap is finished without the sound.
         End Try
 

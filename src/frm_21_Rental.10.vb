@@ -128,7 +128,7 @@ Partial Public Class frm_21_Rental
         thrdelYoyaku.Start()
         thrdelYoyaku.Join()
 
-        m_strBeforeSyoribi = Format(Now, "yyyy/MM/dd")
+        m_strBeforeSyoribi = Nitiji_K
         m_strBeforeSyori = lbl_Proc.Text
         ' Refreshed after the insert, so today's counts include this loan.
         txt_Rental.Text = Format(m_clsResql.getRentalDataCount_Today(Me.m_Connection, Nothing), "#,##0")
@@ -244,7 +244,7 @@ Partial Public Class frm_21_Rental
 
 
             iEnvironmentTck = System.Environment.TickCount
-            m_strBeforeSyoribi = Format(Now, "yyyy/MM/dd")
+            m_strBeforeSyoribi = Nitiji_K
             Debug.WriteLine("Rental_Insert 2：" & (System.Environment.TickCount - iEnvironmentTck).ToString & "ミリ秒")
             m_strBeforeSyori = lbl_Proc.Text
 

@@ -524,7 +524,7 @@ Partial Public Class frm_21_Rental
             '---------------------------------------------------------
             m_strBeforeGuest = txt_GuestCode.Text
             '現在の日にちを入れておく
-            m_strBeforeSyoribi = Format(Now, "yyyy/MM/dd")
+            m_strBeforeSyoribi = Nitiji_K
             m_strBeforeSyori = lbl_Proc.Text
             System.Diagnostics.Debug.WriteLine("DataSetHenkyaku2 ：" & (Environment.TickCount - tmpX2).ToString & "ミリ秒")
             tmpX2 = Environment.TickCount

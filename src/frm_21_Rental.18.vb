@@ -80,7 +80,7 @@ Partial Public Class frm_21_Rental
     End Sub
 
     Private Sub AddLabelColumn(ByVal ts As DataGridTableStyle, ByVal strName As String, ByVal strHeader As String, ByVal iWidth As Integer, ByVal align As HorizontalAlignment)
-        Dim col As New DataGridLabelColumn
+        Dim col As New DataGridTextAlignColumn
         col.MappingName = strName
         col.HeaderText = strHeader
         col.Width = iWidth

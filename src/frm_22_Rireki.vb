@@ -333,8 +333,6 @@ Public Class frm_22_Rireki
 
         'TableStyle オブジェクトを作成します。
         Dim myTableStyle As New System.Windows.Forms.DataGridTableStyle
-        'テーブルスタイルをDataGridに設定します。
-        DG_Rireki.TableStyles.Add(myTableStyle)
         '行の高さを設定
         myTableStyle.PreferredRowHeight = 24
         '行インジケータ表示
@@ -426,7 +424,6 @@ Public Class frm_22_Rireki
             .TextBox.ImeMode = System.Windows.Forms.ImeMode.Hiragana
             .TextBox.Font = DG_Rireki.Font
         End With
-        myTableStyle.GridColumnStyles.Add(TextCol2)
 
         Dim TextCol3 As New DataGridTextAlignColumn
         With TextCol3
@@ -440,7 +437,6 @@ Public Class frm_22_Rireki
             .TextBox.ImeMode = System.Windows.Forms.ImeMode.Hiragana
             .TextBox.Font = DG_Rireki.Font
         End With
-        myTableStyle.GridColumnStyles.Add(TextCol3)
 
         Dim TextCol7 As New DataGridTextAlignColumn
         With TextCol7
@@ -502,8 +498,6 @@ Public Class frm_22_Rireki
         Dim dv As System.Data.DataView
         'TableStyle オブジェクトを作成します。
         Dim myTableStyle As New System.Windows.Forms.DataGridTableStyle
-        'テーブルスタイルをDataGridに設定します。
-        DG_Rireki.TableStyles.Add(myTableStyle)
         '行の高さを設定
         myTableStyle.PreferredRowHeight = 24
         '行インジケータ表示
@@ -822,11 +816,11 @@ Public Class frm_22_Rireki
                 StrDate_2 = "'" & txt_Date2.Text & "'"
             End If
 
-            If IsDate(StrDate_1) Then
+            If IsDate(txt_Date1.Value) And Not IsDate(txt_Date2.Value) Then
                 StrTemp = "Ｔ＿貸出." & "貸出年月日" & MC.Str.ConvWhereCondition(StrDate_1, StrDate_2, ">")
-            ElseIf IsDate(StrDate_2) Then
+            ElseIf IsDate(txt_Date2.Value) And Not IsDate(txt_Date1.Value) Then
                 StrTemp = "Ｔ＿貸出." & "貸出年月日" & MC.Str.ConvWhereCondition(StrDate_1, StrDate_2, "<")
-            ElseIf IsDate(StrDate_1) And IsDate(StrDate_2) Then
+            ElseIf IsDate(txt_Date1.Value) And IsDate(txt_Date2.Value) Then
                 StrTemp = "Ｔ＿貸出." & "貸出年月日" & MC.Str.ConvWhereCondition(StrDate_1, StrDate_2, Nothing)
             End If
 
@@ -1399,10 +1393,6 @@ Public Class frm_22_Rireki
 
                 txt_TourokuNo.Focus()
             End If
-
-        Else
-            txt_Syomei.Text = ""
-            txt_Seikyu.Text = ""
 
         End If
     End Sub

@@ -602,6 +602,7 @@ Partial Public Class frm_25_Kojinn
             Else
                 System.Windows.Forms.MessageBox.Show("入力された利用者番号が、間違っています。", "エラー", Windows.Forms.MessageBoxButtons.OK, Windows.Forms.MessageBoxIcon.Error)
             End If
+            Me.txt_SeitoNo.Clear()
             txt_SeitoNo.Focus()
         End If
         If DR IsNot Nothing Then
@@ -726,13 +727,13 @@ Partial Public Class frm_25_Kojinn
 
             ' The first valid date decides the comparison: the start date uses ">", and the end
             ' date alone uses "<".
-            If IsDate(CodeKikan1) Then
+            If IsDate(txt_Date1.Value) And Not IsDate(txt_Date2.Value) Then
                 strjuge = "Ｔ＿貸出.貸出年月日"
                 strjuge = strjuge & MC.Str.ConvWhereCondition(CodeKikan1, CodeKikan2, ">")
-            ElseIf IsDate(CodeKikan2) Then
+            ElseIf IsDate(txt_Date2.Value) And Not IsDate(txt_Date1.Value) Then
                 strjuge = "Ｔ＿貸出.貸出年月日"
                 strjuge = strjuge & MC.Str.ConvWhereCondition(CodeKikan1, CodeKikan2, "<")
-            ElseIf IsDate(CodeKikan1) = True And IsDate(CodeKikan2) = True Then
+            ElseIf IsDate(txt_Date1.Value) = True And IsDate(txt_Date2.Value) = True Then
                 strjuge = "Ｔ＿貸出.貸出年月日"
                 strjuge = strjuge & MC.Str.ConvWhereCondition(CodeKikan1, CodeKikan2, Nothing)
             End If
@@ -1258,9 +1259,8 @@ Partial Public Class frm_25_Kojinn
             txt_Date2.Text = Format(DateAndTime.Now, "yyyy/MM/dd")
         End If
 
-        Seito_No = 0
-
         If Len(txt_SeitoNo.Text) > 0 Then
+            Seito_No = 0
 
             If Not IsNumeric(txt_SeitoNo.Text) Then
                 If Mode = 0 Then

@@ -8,6 +8,9 @@ Partial Public Class frm_Etc_Yoyaku
 
     Private Function YoyakuSearch()
 
+        ' Filled unbound: on Mono, rows added under a bound DataGrid leave it unable to move its
+        ' current cell (the cancel column could not be reached).
+        Grid_Yoyaku.DataSource = Nothing
         tblYoyaku.Rows.Clear()
 
         Dim strSQL As String
@@ -220,6 +223,7 @@ Partial Public Class frm_Etc_Yoyaku
             End If
 
         End Try
+        Grid_Yoyaku.DataSource = tblYoyaku
 
     End Function
 

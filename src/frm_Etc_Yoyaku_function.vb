@@ -225,6 +225,7 @@ Partial Public Class frm_Etc_Yoyaku
             txt_Code.Focus()
         Else
             '予約の確認
+            Grid_Yoyaku.DataSource = Nothing
             tblYoyaku.Rows.Clear()
             '予約情報をTable（tblYoyaku）へ読み込む
 
@@ -417,6 +418,7 @@ Partial Public Class frm_Etc_Yoyaku
                 If Not (oConn Is Nothing) Then
                     oConn.Close()
                 End If
+                Grid_Yoyaku.DataSource = tblYoyaku
             End Try
 
         End If

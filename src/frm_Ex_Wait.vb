@@ -50,8 +50,8 @@ Partial Class frm_Ex_Wait
     End Property
 
     Private Sub SetImg()
-        PB_1.Image = Image.FromFile((Application.StartupPath & "\Images\Medaka.bmp").Replace("\", "/"))
-        PB_2.Image = Image.FromFile((Application.StartupPath & "\Images\イエローラインファイアーバード.bmp").Replace("\", "/"))
+        PB_1.Image = Image.FromFile((Application.StartupPath & "\images\Medaka.bmp").Replace("\", "/"))
+        PB_2.Image = Image.FromFile((Application.StartupPath & "\images\イエローラインファイアーバード.bmp").Replace("\", "/"))
 
         Timer1.Interval = 300
         Timer1.Enabled = True
@@ -67,7 +67,7 @@ Partial Class frm_Ex_Wait
         Me.MaximumSize = New Size(Me.Width, Me.Height)
         Me.FormBorderStyle = Windows.Forms.FormBorderStyle.FixedSingle
 
-        btn_Cancel.Image = Image.FromFile((Application.StartupPath & "\Images\Button_Cancel.bmp").Replace("\", "/"))
+        btn_Cancel.Image = Image.FromFile((Application.StartupPath & "\images\Button_Cancel.bmp").Replace("\", "/"))
     End Sub
 
     Private Sub cmdCancel_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btn_Cancel.Click

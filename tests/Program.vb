@@ -45,6 +45,8 @@ Public Module Program
         _server = Process.Start(info)
         Do Until _server.StandardOutput.ReadLine().StartsWith("listening")
         Loop
+        ' The runner unloads the tests' application domain at the end; the server goes with it.
+        AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() _server.Kill()
         AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() _server.Kill()
     End Sub
 
