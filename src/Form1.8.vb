@@ -336,6 +336,9 @@ Partial Public Class Form1
         End Try
 
         'データグリッドに情報を与えます
+        ' Unbinding first makes the grid rebuild its rows for the refilled table; rebinding the same
+        ' table alone leaves Mono's grid with the rows of the previous search.
+        Grid_Search.SetDataBinding(Nothing, "")
         Grid_Search.SetDataBinding(dtSet, "検索")
         '総件数表示
         If tblSearch.Rows.Count > 0 Then

@@ -1047,6 +1047,7 @@ Public Class frm_05_Map
             If dr.HasRows = False Then
                 ' An unknown number clears the whole screen, map included.
                 Btn_Clear_Click(sender, e)
+                System.Windows.Forms.MessageBox.Show(LOCAL_MSG(0), "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 If Not (dr Is Nothing) Then dr.Close()
                 If Not (cn Is Nothing) Then cn.Close()
                 Exit Sub

@@ -66,11 +66,12 @@ Partial Public Class frm_21_Rental
         ' exception reaches the caller without being logged.
         STR_SQL_WK = STR_SQL_WK & "AND (Ｔ＿貸出.貸出年月日='" & Format(CDate(STR_DATES_RENTAL), "yyyy/MM/dd") & "' "
         STR_SQL_WK = STR_SQL_WK & "OR Ｔ＿貸出.返却年月日='" & Format(CDate(STR_DATES_RENTAL), "yyyy/MM/dd") & "') "
-        STR_SQL_WK = STR_SQL_WK & "AND Ｔ＿貸出.貸出中フラグ=0 "
+        STR_SQL_WK = STR_SQL_WK & "AND (Ｔ＿貸出.貸出中フラグ=0 "
         If m_gBaseInfo.RentalResultsIndication = 0 Then
             '返却済資料表示・非表示(0:表示する、1:表示しない)
             STR_SQL_WK = STR_SQL_WK & "OR Ｔ＿貸出.貸出中フラグ=1 "
         End If
+        STR_SQL_WK = STR_SQL_WK & ") "
 
         ' オプション処理（貸出日付絞込み）作成
         Dim STR_OP_WHERE As String

@@ -118,6 +118,8 @@ Partial Public Class frm_21_Rental
         m_iKojinMihenkyaku = 0
         m_iEntai = 0
 
+        '行の追加中に一覧が再描画・再配置されないよう、作成し終えるまで一覧から外す
+        dgHistory.DataSource = Nothing
         m_tblRental.Rows.Clear()
         '個人の一覧は m_tblRental と同じ列（取消列は Flg_Cancel による）で作る
         m_tblRental_WK1 = m_tblRental.Clone()
@@ -142,6 +144,7 @@ Partial Public Class frm_21_Rental
     ' 機能説明 ： クラス貸出の一覧（延滞・貸出中・返却済・本日分・過年度）を m_tblRental に作成する
     '*************************************************************************************
     Private Sub CreateRental_Class(ByVal IN_Gakka As String, ByVal IN_Gakunen As String, ByVal IN_Class As String)
+        dgHistory.DataSource = Nothing
         m_tblRental.Rows.Clear()
         'クラスの一覧は各関数が自分で列（取消列あり）を作る
         m_tblRental_WK1 = New DataTable

@@ -205,7 +205,6 @@ Partial Public Class frm_Etc_Yoyaku
                 IntIDNo = tblYoyaku.Rows(Grid_Yoyaku.CurrentRowIndex).Item("ID")
                 IntTanaNo = tblYoyaku.Rows(Grid_Yoyaku.CurrentRowIndex).Item("利用者番号")
                 DatYoyaku_Day = CDate(tblYoyaku.Rows(Grid_Yoyaku.CurrentRowIndex).Item("予約日"))
-                Grid_Yoyaku.CurrentCell = New DataGridCell(Grid_Yoyaku.CurrentRowIndex, 0)
 
                 Dim StrMessageNoa As String
 

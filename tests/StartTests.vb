@@ -7,9 +7,9 @@ Public Class StartTests
         Dim frame = Program.Start()
         Try
             Dim menu As Form = frame.MdiChildren.Single()
-            Assert.Equal(Program.Scalar("SELECT 学校名 FROM Ｔ＿基本情報"), Find(Of Label)(menu, "lbl_00").Text)
-            Assert.Contains(CStr(Program.Scalar("SELECT メッセージ FROM Ｔ＿メッセージ WHERE ID=2")), Find(Of Label)(menu, "lbl_23").Text)
-            Assert.Equal(CStr(Now.Day), Find(Of Label)(menu, "lbl_04").Text)
+            Assert.Equal(Program.Scalar("SELECT 学校名 FROM Ｔ＿基本情報"), Find(Of Control)(menu, "lbl_00").Text)
+            Assert.Contains(CStr(Program.Scalar("SELECT メッセージ FROM Ｔ＿メッセージ WHERE ID=2")), Find(Of Control)(menu, "lbl_23").Text)
+            Assert.Equal(CStr(Now.Day), Find(Of Control)(menu, "lbl_04").Text)
             Assert.True(Find(Of Button)(menu, "MenuButton1").Enabled)
             Assert.False(Find(Of Button)(menu, "MenuButton3").Enabled)
         Finally
