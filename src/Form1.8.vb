@@ -86,6 +86,8 @@ Partial Public Class Form1
         Dim psSearchVal2 As String = Replace(psSearchVal, "'", "", 1, -1, CompareMethod.Binary)
         psSearchVal2 = Replace(psSearchVal2, "%", "", 1, -1, CompareMethod.Binary)
         psSearchVal2 = Replace(psSearchVal2, "-", "", 1, -1, CompareMethod.Binary)
+        ' The on-screen keys type full-width digits; ISBN_13 reads half-width ones.
+        psSearchVal2 = StrConv(psSearchVal2, vbNarrow)
         If IsNumeric(StrConv(psSearchVal2, vbNarrow)) = True Then
             Select Case psSearchVal2.Length
                 Case 9, 12

@@ -70,7 +70,7 @@ Partial Public Class frm_14_Search
         KensakuFILENAME = Strubg & "NarabikaeKensaku.xml"
 
         ' The trailing backslash lets the SQL append image file names directly.
-        ImagePath = Application.StartupPath & "\Images\"
+        ImagePath = (Application.StartupPath & "\Images\").Replace("\", "/")
         ImagePath2 = Application.StartupPath & "\Images\"
 
 

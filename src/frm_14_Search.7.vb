@@ -34,6 +34,13 @@ Partial Public Class frm_14_Search
         Dim Stock11 As Integer
         Dim Stock12 As Integer
         '
+        '   数字でない場合は入力エラー（そのままの文字で検索する）
+        '
+        If Not RegularExpressions.Regex.IsMatch(Moto, "^[0-9]+$") Then
+            MsgBox("入力形式が違います", MsgBoxStyle.OkOnly, "入力エラー")
+            Return Moto
+        End If
+        '
         '   12桁でない場合 頭に"978"を付ける。
         '
         If VB.Len(Moto) <> 12 Then
@@ -230,6 +237,9 @@ Partial Public Class frm_14_Search
             tblSearch = dtSet.Tables("検索")
 
             '
+            ' Unbinding first makes the grid rebuild its rows for the refilled table; rebinding the
+            ' same table alone leaves Mono's grid with the rows of the previous search.
+            Me.Grid_Search.SetDataBinding(Nothing, "")
             Me.Grid_Search.SetDataBinding(dtSet, "検索")
             '
             If tblSearch.Rows.Count > 0 Then

@@ -80,7 +80,7 @@ Partial Public Class frm_21_Rental
     End Sub
 
     Private Sub AddLabelColumn(ByVal ts As DataGridTableStyle, ByVal strName As String, ByVal strHeader As String, ByVal iWidth As Integer, ByVal align As HorizontalAlignment)
-        Dim col As New DataGridTextAlignColumn
+        Dim col As New RentalTextColumn
         col.MappingName = strName
         col.HeaderText = strHeader
         col.Width = iWidth
@@ -88,6 +88,14 @@ Partial Public Class frm_21_Rental
         col.NullText = ""
         ts.GridColumnStyles.Add(col)
     End Sub
+
+    '一覧は表示とクリックだけに使うので、セルの編集欄は出さない（編集欄がフォーカスを取らないように）
+    Private Class RentalTextColumn
+        Inherits DataGridTextAlignColumn
+
+        Protected Overrides Sub Edit(ByVal source As CurrencyManager, ByVal rowNum As Integer, ByVal bounds As Rectangle, ByVal [readOnly] As Boolean, ByVal instantText As String, ByVal cellIsVisible As Boolean)
+        End Sub
+    End Class
 
     '*************************************************************************************
     ' 関数名 ： frm_21_Rental_Resize

@@ -42,12 +42,12 @@ Partial Public Class frm_21_Rental
                     ' F1, F2 and F10 clear the form before the key is sent, so the screen they
                     ' open starts without the last patron's data.
                     FormInfoClear()
-                    SendKeys.Send("{F1}")
+                    keyDownF1()
                     Me.txt_BooksCode.Text = ""
                     Me.txt_GuestCode.Focus()
                 Case "F000000002"
                     FormInfoClear()
-                    SendKeys.Send("{F2}")
+                    keyDownF2()
                     Me.txt_BooksCode.Text = ""
                     Me.txt_BooksCode.Focus()
                 Case "F000000003"
@@ -55,17 +55,17 @@ Partial Public Class frm_21_Rental
                     Me.txt_BooksCode.Text = ""
                     Me.txt_BooksCode.Focus()
                 Case "F000000004"
-                    SendKeys.Send("{F4}")
+                    keyDownF4()
                     Me.txt_BooksCode.Text = ""
                 Case "F000000005"
-                    SendKeys.Send("{F5}")
+                    keyDownF5()
                     Me.txt_BooksCode.Text = ""
                     Me.txt_BooksCode.Focus()
                 Case "F000000006"
-                    SendKeys.Send("{F6}")
+                    keyDownF6()
                     Me.txt_BooksCode.Text = ""
                 Case "F000000007"
-                    SendKeys.Send("{F7}")
+                    keyDownF7()
                     Me.txt_BooksCode.Text = ""
                     Me.txt_BooksCode.Focus()
                 Case "F000000008"
@@ -74,7 +74,7 @@ Partial Public Class frm_21_Rental
                     Me.txt_BooksCode.Focus()
                 Case "F000000010"
                     FormInfoClear()
-                    SendKeys.Send("{F10}")
+                    keyDownF10()
                     Me.txt_BooksCode.Text = ""
                 Case Else
                     'DO NOTHING 

@@ -22,12 +22,12 @@ Partial Public Class frm_21_Rental
 		Select Case txt_AllCode.Text
 			Case "F000000001"
 				FormInfoClear(True)
-				SendKeys.Send("{F1}")
+				keyDownF1()
 				txt_AllCode.Text = ""
 				txt_AllCode.Focus()
 			Case "F000000002"
 				FormInfoClear(True)
-				SendKeys.Send("{F2}")
+				keyDownF2()
 				txt_AllCode.Text = ""
 				txt_AllCode.Focus()
 			Case "F000000003"
@@ -35,11 +35,11 @@ Partial Public Class frm_21_Rental
 				txt_AllCode.Text = ""
 				txt_AllCode.Focus()
 			Case "F000000004"
-				SendKeys.Send("{F4}")
+				keyDownF4()
 				txt_AllCode.Text = ""
 				txt_AllCode.Focus()
 			Case "F000000005"
-				SendKeys.Send("{F5}")
+				keyDownF5()
 				txt_AllCode.Text = ""
 				txt_AllCode.Focus()
 			Case "F000000006"
@@ -47,11 +47,11 @@ Partial Public Class frm_21_Rental
 				lbl_Proc.Text = m_LOCAL_MSG(10)
 				lbl_Proc.BackColor = System.Drawing.Color.Blue
 				lbl_Proc.ForeColor = System.Drawing.Color.White
-				SendKeys.Send("{F6}")
+				keyDownF6()
 				txt_AllCode.Text = ""
 				txt_AllCode.Focus()
 			Case "F000000007"
-				SendKeys.Send("{F7}")
+				keyDownF7()
 				txt_AllCode.Text = ""
 				txt_AllCode.Focus()
 			Case "F000000008"
@@ -61,7 +61,7 @@ Partial Public Class frm_21_Rental
 				txt_AllCode.Focus()
 			Case "F000000010"
 				FormInfoClear(True)
-				SendKeys.Send("{F10}")
+				keyDownF10()
 				txt_AllCode.Text = ""
 			Case Else
 

@@ -38,7 +38,7 @@ Public Module Program
         Dim data As String = Path.Combine(Path.GetTempPath(), "tests-db-" & _port)
         Directory.CreateDirectory(data)
         Dim exe As String = Path.GetFullPath(Path.Combine(Folder, "..", "..", "stubs", "SqlServer", "bin", "SqlServer.exe"))
-        Dim info As New ProcessStartInfo("mono", String.Format("""{0}"" --port {1} --data ""{2}"" --schema ""{3}"" --sample ""{4}""",
+        Dim info As New ProcessStartInfo("mono", String.Format("""{0}"" --port {1} --data ""{2}"" --schema ""{3}"" --sample ""{4}"" --schema-only Kanendo",
             exe, _port, data, Path.Combine(Folder, "Database", "Schema.sql"), Path.Combine(Folder, "Database", "SampleData.sql")))
         info.UseShellExecute = False
         info.RedirectStandardOutput = True
@@ -96,6 +96,17 @@ Public Module Program
             timer.Dispose()
         End Try
         Return texts
+    End Function
+
+    ''' <summary>
+    ''' Types the text into the box and leaves it as Enter does (to the next control), so that its
+    ''' Validating and Validated handlers run; returns the texts of the message boxes shown.
+    ''' </summary>
+    Public Function Type(ByVal form As Form, ByVal box As String, ByVal text As String) As List(Of String)
+        Dim control As Control = Find(Of Control)(form, box)
+        control.Focus()
+        control.Text = text
+        Return Answering(Sub() form.SelectNextControl(control, True, True, True, True))
     End Function
 
     ''' <summary>Starts the program as Main does, without its message loop, and returns the MDI frame.</summary>

@@ -26,7 +26,7 @@ Friend Class BatchResult
 End Class
 
 Friend Class Database
-    Public Shared DataDir, SchemaFile, SampleFile As String
+    Public Shared DataDir, SchemaFile, SampleFile, SchemaOnlySuffix As String
     Public Shared Log As Boolean
     Private Shared ReadOnly Opened As New Dictionary(Of String, Database)(StringComparer.OrdinalIgnoreCase)
 
@@ -43,7 +43,7 @@ Friend Class Database
             db = New Database(file)
             If isNew Then
                 Try
-                    db.Create()
+                    db.Create(SchemaOnlySuffix IsNot Nothing AndAlso name.EndsWith(SchemaOnlySuffix, StringComparison.OrdinalIgnoreCase))
                 Catch
                     db.conn.Dispose()
                     IO.File.Delete(file)
@@ -75,9 +75,9 @@ Friend Class Database
     End Sub
 
     ''' <summary>Applies the schema and the sample file (T-SQL batches separated by GO lines) in one transaction.</summary>
-    Private Sub Create()
+    Private Sub Create(schemaOnly As Boolean)
         Exec("BEGIN")
-        For Each file In {SchemaFile, SampleFile}.Where(Function(f) f IsNot Nothing)
+        For Each file In {SchemaFile, If(schemaOnly, Nothing, SampleFile)}.Where(Function(f) f IsNot Nothing)
             For Each batch In Regex.Split(IO.File.ReadAllText(file), "^\s*GO\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
                 Dim r = Run(batch, New List(Of Param))
                 If r.Error IsNot Nothing Then

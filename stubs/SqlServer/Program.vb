@@ -1,9 +1,10 @@
 ' Stand-in for SQL Server, used to run the program here (no SQL Server can be had on this machine).
 ' A TCP server on 127.0.0.1 that speaks enough TDS for Mono's System.Data.SqlClient and runs each statement on
 ' SQLite (Mono.Data.Sqlite). Every result is computed by SQLite from the data.
-'   mono SqlServer.exe --port N --data DIR --schema SCHEMA.sql [--sample SAMPLE.sql] [--log]
+'   mono SqlServer.exe --port N --data DIR --schema SCHEMA.sql [--sample SAMPLE.sql [--schema-only SUFFIX]] [--log]
 ' The database name of the login (Initial Catalog) selects DIR/<name>.db; a new file gets the schema, then the
-' sample rows. --log prints each statement as run on SQLite to stderr.
+' sample rows, except a database whose name ends with SUFFIX (the schema only: e.g. an empty previous-years'
+' database). --log prints each statement as run on SQLite to stderr.
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
@@ -18,11 +19,12 @@ Module Program
                 Case "--data" : i += 1 : Database.DataDir = args(i)
                 Case "--schema" : i += 1 : Database.SchemaFile = args(i)
                 Case "--sample" : i += 1 : Database.SampleFile = args(i)
+                Case "--schema-only" : i += 1 : Database.SchemaOnlySuffix = args(i)
                 Case "--log" : Database.Log = True
             End Select
         Next
         If port = 0 OrElse Database.DataDir Is Nothing OrElse Database.SchemaFile Is Nothing Then
-            Console.Error.WriteLine("usage: mono SqlServer.exe --port N --data DIR --schema SCHEMA.sql [--sample SAMPLE.sql] [--log]")
+            Console.Error.WriteLine("usage: mono SqlServer.exe --port N --data DIR --schema SCHEMA.sql [--sample SAMPLE.sql [--schema-only SUFFIX]] [--log]")
             Return 2
         End If
         IO.Directory.CreateDirectory(Database.DataDir)
