@@ -525,7 +525,7 @@ ByVal e As System.EventArgs _
             Dim buf As String = ""
             Call CreateGrid_editingList(s_sql) 'Try.16.02.21
         ElseIf Rec_Count < 1000 Then
-            Call frm_13_Search.getData(s_sql, Connection, Rec_Count)
+            Call getData(s_sql)
             Call CreateGrid_editingList(s_sql) 'Try.16.02.21
         Else
             Me.Cursor = Cursors.WaitCursor

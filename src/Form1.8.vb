@@ -442,4 +442,14 @@ Partial Public Class Form1
         Me.Close()
     End Sub
 
+    ''' <summary>
+    ''' 全レコード取得: reads the matching books with the progress window, as frm_13_Search.getData does
+    ''' with its Access-style SQL; this screen's database is SQL Server.
+    ''' </summary>
+    Private Function getData(ByVal sWhere As String) As Integer
+        Dim SQL As String = "SELECT Ｔ＿図書.登録番号 FROM Ｔ＿図書 LEFT JOIN Ｔ＿図書詳細 ON Ｔ＿図書.ID = Ｔ＿図書詳細.ID "
+        SQL &= If(sWhere <> "", "WHERE " & sWhere & " and ", "WHERE ") & "Ｔ＿図書.除籍フラグ= 0 "
+        Return frm_13_Search.ReadData(SQL, Connection, Rec_Count)
+    End Function
+
 End Class

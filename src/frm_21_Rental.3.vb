@@ -144,7 +144,7 @@ Partial Public Class frm_21_Rental
         lbl_Progress.Text = "現在集計中です。" & vbNewLine & vbNewLine & "しばらくお待ちください。"
         lbl_Progress.Left = (Me.Width - lbl_Progress.Width) / 2
         lbl_Progress.Top = (Me.Height - lbl_Progress.Height) / 2
-        ImagePath = Application.StartupPath & "\Images\"
+        ImagePath = (Application.StartupPath & "\Images\").Replace("\", "/")
         VerticalScrollBarWidth = SystemInformation.VerticalScrollBarWidth
         btu_Torikesi.Enabled = False
         InitForm = 1
