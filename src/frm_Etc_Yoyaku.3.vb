@@ -91,7 +91,7 @@ Partial Public Class frm_Etc_Yoyaku
                 ' For the search forms, Id and the label are written again after the search, so
                 ' they hold Value whatever the search left in them. Other owners rebuild the grid
                 ' style first.
-                Case "frm_14_Search", "frm_13_Search"
+                Case "frm_14_Search", "frm_13_Search", "Form1"
                     SearchBookInfo(0, Value)
                     Id = CInt(Value)
                     lbl_BookCode1.Text = Value

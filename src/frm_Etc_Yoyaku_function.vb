@@ -45,7 +45,7 @@ Partial Public Class frm_Etc_Yoyaku
         oSQL = oSQL & "VALUES('" & Format(NowDate, "yyyy/MM/dd HH:mm:ss") & "',"
         ' From frm_14_Search the book ID is the form-level Id; otherwise it is looked up from
         ' lbl_BookCode1 through BookCODE_ID.
-        If OwnerFormName = "frm_14_Search" Then
+        If OwnerFormName = "frm_14_Search" OrElse OwnerFormName = "Form1" Then
             oSQL = oSQL & Id & ","
         Else
             oSQL = oSQL & CInt(BookCODE_ID()) & ","
