@@ -109,6 +109,41 @@ Public Module Program
         Return Answering(Sub() form.SelectNextControl(control, True, True, True, True))
     End Function
 
+    ''' <summary>
+    ''' Presses a key in the focused control of the form as the keyboard does: first the command and
+    ''' dialog keys (PreProcessMessage), then the key-down, character and key-up messages, which reach
+    ''' the form first when it has KeyPreview. Returns the texts of the message boxes shown.
+    ''' </summary>
+    Public Function Press(ByVal form As Form, ByVal key As Keys) As List(Of String)
+        Return Answering(Sub() SendKey(form, key))
+    End Function
+
+    Private Sub SendKey(ByVal form As Form, ByVal key As Keys)
+        Const WM_KEYDOWN As Integer = &H100, WM_KEYUP As Integer = &H101, WM_CHAR As Integer = &H102
+        Dim wndProc As MethodInfo = GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Dim focused = Function() As Control
+                          Dim c As Control = form
+                          Do While TypeOf c Is ContainerControl AndAlso CType(c, ContainerControl).ActiveControl IsNot Nothing
+                              c = CType(c, ContainerControl).ActiveControl
+                          Loop
+                          Return c
+                      End Function
+        Dim send = Sub(target As Control, msg As Integer, param As Integer)
+                       Dim m As Message = Message.Create(target.Handle, msg, New IntPtr(param), IntPtr.Zero)
+                       If msg = WM_KEYDOWN AndAlso target.PreProcessMessage(m) Then Return
+                       wndProc.Invoke(target, New Object() {m})
+                   End Sub
+        Dim control As Control = focused()
+        send(control, WM_KEYDOWN, key)
+        Dim ch As Integer = 0
+        Select Case key
+            Case Keys.Enter, Keys.Escape, Keys.Back, Keys.Space : ch = key
+            Case Keys.D0 To Keys.D9, Keys.A To Keys.Z : ch = AscW(ChrW(key))
+        End Select
+        If ch <> 0 AndAlso Not control.IsDisposed Then send(control, WM_CHAR, ch)
+        If Not form.IsDisposed Then send(focused(), WM_KEYUP, key)
+    End Sub
+
     ''' <summary>Starts the program as Main does, without its message loop, and returns the MDI frame.</summary>
     Public Function Start() As main.frm_00_MDI
         Dim frame As New main.frm_00_MDI

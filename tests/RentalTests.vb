@@ -12,6 +12,26 @@ Public Class RentalTests
     End Function
 
     <Fact>
+    Public Sub Experiment()
+        Dim frame As Form = Nothing
+        Dim counter = OpenCounter("Exp", frame)
+        Try
+            Find(Of Button)(counter, "btu_Henkyaku").PerformClick()
+            Program.Pump()
+            Dim box = Find(Of TextBox)(counter, "txt_BooksCode")
+            Console.WriteLine("focused=" & box.Focused & " active=" & counter.ActiveControl.Name)
+            box.Text = "100001"
+            Dim t = Program.Press(counter, Keys.Enter)
+            Console.WriteLine("boxes=" & String.Join("|", t))
+            Console.WriteLine("Mssage=" & Find(Of Control)(counter, "Mssage").Text & " action=" & Find(Of Control)(counter, "lbl_action").Text & " simei=" & Find(Of Control)(counter, "lbl_Simei").Text & " book=" & Find(Of Control)(counter, "lbl_siryoumei").Text)
+            Console.WriteLine("open=" & OpenLoans(100001))
+            Console.WriteLine("text=" & box.Text & " active=" & counter.ActiveControl.Name)
+        Finally
+            frame.Close()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub LendsABookToAUser()
         Dim frame As Form = Nothing
         Dim counter = OpenCounter("Lend", frame)
