@@ -295,12 +295,11 @@ Partial Public Class frm_Etc_Yoyaku
         '内容  :cgiの仕様終了につき、ADOへ改修
         '*************************************************
         Dim oString As String
-        ' This removes the ranking entry keyed the same way as the reservation, matching the 利用者番号
-        ' column against the student number passed in.
+        ' This removes the ranking entry keyed the same way as the reservation.
         oString = "DELETE " _
         & "FROM Ｔ＿予約ランク " _
         & "WHERE Ｔ＿予約ランク.予約日=@予約日 AND Ｔ＿予約ランク.ID=@ID " _
-        & "And Ｔ＿予約ランク.利用者番号=@生徒番号"
+        & "And Ｔ＿予約ランク.生徒番号=@生徒番号"
         oCommand.Connection = oConn
         oConn.Open()
         Try

@@ -26,6 +26,10 @@ Public Module Program
         For i As Integer = 0 To settings.Length - 1 Step 2
             doc.DocumentElement(settings(i)).InnerText = settings(i + 1)
         Next
+        ' Some forms read SpJrConfig.xml with an XmlTextReader they never close (frm_ClassRental's
+        ' Load, frm_21_Rental's ReadXml); the file stays open until the reader is collected.
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
         doc.Save(Path.Combine(Folder, "SpJrConfig.xml"))
     End Sub
 
@@ -99,6 +103,40 @@ Public Module Program
     End Function
 
     ''' <summary>
+    ''' Runs an action that shows a modal form of type T and, once the form shows, runs the handler on
+    ''' it from inside the form's message loop; then closes the form if it is still open. Returns the
+    ''' form (Nothing if none showed); a failure in the handler is thrown again here. Message boxes
+    ''' shown meanwhile are for the handler to answer (Answering, Press).
+    ''' </summary>
+    Public Function WhenShown(Of T As Form)(ByVal action As Action, ByVal handler As Action(Of T)) As T
+        Dim shown As T = Nothing
+        Dim failure As Runtime.ExceptionServices.ExceptionDispatchInfo = Nothing
+        Dim timer As New Timer With {.Interval = 50}
+        AddHandler timer.Tick,
+            Sub()
+                shown = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) f.Visible)
+                If shown Is Nothing Then Return
+                timer.Stop()
+                Try
+                    handler(shown)
+                Catch ex As Exception
+                    failure = Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(ex)
+                End Try
+                If shown.Visible Then shown.Close()
+            End Sub
+        timer.Start()
+        Try
+            action()
+            Pump()
+        Finally
+            timer.Stop()
+            timer.Dispose()
+        End Try
+        If failure IsNot Nothing Then failure.Throw()
+        Return shown
+    End Function
+
+    ''' <summary>
     ''' Types the text into the box and leaves it as Enter does (to the next control), so that its
     ''' Validating and Validated handlers run; returns the texts of the message boxes shown.
     ''' </summary>
@@ -143,6 +181,22 @@ Public Module Program
         If ch <> 0 AndAlso Not control.IsDisposed Then send(control, WM_CHAR, ch)
         If Not form.IsDisposed Then send(focused(), WM_KEYUP, key)
     End Sub
+
+    ''' <summary>
+    ''' Clicks the left mouse button at a point of the control (client coordinates) as the mouse
+    ''' does: button down, then button up, so that the control selects and raises its mouse and click
+    ''' events. Returns the texts of the message boxes shown.
+    ''' </summary>
+    Public Function Click(ByVal control As Control, ByVal at As Drawing.Point) As List(Of String)
+        Const WM_LBUTTONDOWN As Integer = &H201, WM_LBUTTONUP As Integer = &H202, MK_LBUTTON As Integer = 1
+        Dim wndProc As MethodInfo = GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Dim position As New IntPtr((at.Y << 16) Or (at.X And &HFFFF))
+        Return Answering(
+            Sub()
+                wndProc.Invoke(control, New Object() {Message.Create(control.Handle, WM_LBUTTONDOWN, New IntPtr(MK_LBUTTON), position)})
+                wndProc.Invoke(control, New Object() {Message.Create(control.Handle, WM_LBUTTONUP, IntPtr.Zero, position)})
+            End Sub)
+    End Function
 
     ''' <summary>Starts the program as Main does, without its message loop, and returns the MDI frame.</summary>
     Public Function Start() As main.frm_00_MDI

@@ -61,7 +61,7 @@ INSERT INTO Ｔ＿貸出 (登録番号, 生徒番号, 貸出中フラグ, 貸出
 
 -- Ｔ＿予約 and Ｔ＿予約ランク : 1002 has reserved title 4 (its only copy 100006 is out with 1003).
 INSERT INTO Ｔ＿予約 (予約日, ID, 生徒番号) VALUES ('2026/12/05 10:30:00', 4, 1002);
-INSERT INTO Ｔ＿予約ランク (予約日, ID, 生徒番号, 利用者番号) VALUES ('2026/12/05 10:30:00', 4, 1002, 1002);
+INSERT INTO Ｔ＿予約ランク (予約日, ID, 生徒番号) VALUES ('2026/12/05 10:30:00', 4, 1002);
 
 -- Ｔ＿個人別読書実績 and Ｔ＿貸出履歴 stay empty: frm_14_Search subtracts Ｔ＿個人別読書実績.生徒番号 from the
 -- count of lendable copies, and the detail screen shows any copy found in Ｔ＿貸出履歴 as lent.

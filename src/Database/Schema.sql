@@ -324,18 +324,15 @@ GO
 
 
 -- -----------------------------------------------------------------------------------------------------
--- Ｔ＿予約ランク : reservation queue kept by frm_Etc_Yoyaku. INSERT (予約日, ID, 生徒番号) in
--- frm_Etc_Yoyaku_function.vb, but DELETE … WHERE 予約日=@予約日 AND ID=@ID AND 利用者番号=@生徒番号 in
--- frm_Etc_Yoyaku.5.vb: the code names both 生徒番号 and 利用者番号, so both columns exist (rows the
--- program inserts leave 利用者番号 NULL and are therefore never removed by that DELETE).
--- Inserted without a key, hence 予約ランク連番.
+-- Ｔ＿予約ランク : reservation queue kept by frm_Etc_Yoyaku: INSERT (予約日, ID, 生徒番号) in
+-- frm_Etc_Yoyaku_function.vb, DELETE … WHERE 予約日=@予約日 AND ID=@ID AND 生徒番号=@生徒番号 in
+-- frm_Etc_Yoyaku.5.vb. Inserted without a key, hence 予約ランク連番.
 -- -----------------------------------------------------------------------------------------------------
 CREATE TABLE Ｔ＿予約ランク (
     予約ランク連番                      int            IDENTITY(1,1) NOT NULL PRIMARY KEY,
     予約日                              datetime       NOT NULL,
     ID                                  int            NOT NULL,
-    生徒番号                            bigint         NULL,
-    利用者番号                          bigint         NULL
+    生徒番号                            bigint         NULL
 );
 GO
 
