@@ -132,6 +132,9 @@ Public Module Program
             timer.Stop()
             timer.Dispose()
         End Try
+        ' A form shown with ShowDialog is not disposed when it closes; left to the finalizer, Mono's
+        ' layout code fails on its already finalized fonts at the end of the run.
+        If shown IsNot Nothing Then shown.Dispose()
         If failure IsNot Nothing Then failure.Throw()
         Return shown
     End Function
@@ -175,8 +178,7 @@ Public Module Program
         send(control, WM_KEYDOWN, key)
         Dim ch As Integer = 0
         Select Case key
-            Case Keys.Enter, Keys.Escape, Keys.Back, Keys.Space : ch = key
-            Case Keys.D0 To Keys.D9, Keys.A To Keys.Z : ch = AscW(ChrW(key))
+            Case Keys.Enter, Keys.Escape, Keys.Back, Keys.Space, Keys.D0 To Keys.D9, Keys.A To Keys.Z : ch = key
         End Select
         If ch <> 0 AndAlso Not control.IsDisposed Then send(control, WM_CHAR, ch)
         If Not form.IsDisposed Then send(focused(), WM_KEYUP, key)
