@@ -13,24 +13,18 @@ End Namespace
 Namespace VBReport.XlsReportCtrl
     Public Enum xlCtrlMode
         ppRunMode
-        ppDesignMode
     End Enum
 
     Public Enum xlError
         errNone = 0
-        errFile = 1
     End Enum
 
     Public Enum xlPageCenter
-        CenterNone
-        CenterHorizontal
-        CenterVertical
         CenterBoth
     End Enum
 
     Public Enum xlViewZoom
         ZmFitPage = -1
-        ZmFitWidth = -2
     End Enum
 
     <Flags()> Public Enum xlLineStyle
