@@ -488,6 +488,9 @@ ByVal e As System.EventArgs _
         PictureBox1.Visible = True
 
 
+        ' The grid lets go of its table before the table is cleared and refilled: a bound grid moves
+        ' its current cell to rows that are gone, and Mono's grid then stays locked.
+        Grid_Search.SetDataBinding(Nothing, "")
         Me.tblSearch.Rows.Clear()
         Me.tblStyle.MappingName = "検索"
 

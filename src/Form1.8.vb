@@ -338,9 +338,6 @@ Partial Public Class Form1
         End Try
 
         'データグリッドに情報を与えます
-        ' Unbinding first makes the grid rebuild its rows for the refilled table; rebinding the same
-        ' table alone leaves Mono's grid with the rows of the previous search.
-        Grid_Search.SetDataBinding(Nothing, "")
         Grid_Search.SetDataBinding(dtSet, "検索")
         '総件数表示
         If tblSearch.Rows.Count > 0 Then
@@ -434,7 +431,8 @@ Partial Public Class Form1
 
         ' CurrentCellChanged only fires on a change. Parking on column 0 lets the next click
         ' on the same icon fire it again.
-        Grid_Search.CurrentCell = New DataGridCell(Grid_Search.CurrentCell.RowNumber, 0)
+        ' Mono's grid ignores a move made while it raises this event; the move is posted to run after it.
+        Grid_Search.BeginInvoke(New MethodInvoker(Sub() Grid_Search.CurrentCell = New DataGridCell(Grid_Search.CurrentCell.RowNumber, 0)))
     End Sub
 
     'もどる

@@ -203,7 +203,8 @@ Partial Public Class frm_14_Search
 
             ' CurrentCellChanged only fires on a change. Parking on column 0 lets the next click
             ' on the same icon fire it again.
-            Grid_Search.CurrentCell = New DataGridCell(Grid_Search.CurrentCell.RowNumber, 0)
+            ' Mono's grid ignores a move made while it raises this event; the move is posted to run after it.
+            Grid_Search.BeginInvoke(New MethodInvoker(Sub() Grid_Search.CurrentCell = New DataGridCell(Grid_Search.CurrentCell.RowNumber, 0)))
         End If
 
         Cursor = Cursors.Arrow

@@ -111,6 +111,9 @@ Partial Public Class frm_14_Search
         '
         '   登録対象図書がデータベース側に登録されているか検索する。
         '
+        ' The grid lets go of its table before the table is cleared and refilled: a bound grid moves
+        ' its current cell to rows that are gone, and Mono's grid then stays locked.
+        Me.Grid_Search.SetDataBinding(Nothing, "")
         tblSearch.Rows.Clear()
 
         If tblSearch.Columns.Count = 0 Then
@@ -237,9 +240,6 @@ Partial Public Class frm_14_Search
             tblSearch = dtSet.Tables("検索")
 
             '
-            ' Unbinding first makes the grid rebuild its rows for the refilled table; rebinding the
-            ' same table alone leaves Mono's grid with the rows of the previous search.
-            Me.Grid_Search.SetDataBinding(Nothing, "")
             Me.Grid_Search.SetDataBinding(dtSet, "検索")
             '
             If tblSearch.Rows.Count > 0 Then

@@ -216,6 +216,10 @@ Public Class SearchTests
             Assert.Equal(7, authors.Count)
             Assert.Equal(authors.OrderBy(Function(a) a, StringComparer.Ordinal), authors)
             Assert.Equal("かいたひと", Find(Of ComboBox)(search, "cob_Narabi1").Text)
+            ' After the sort a click on a row still opens that row's book.
+            Dim detail = Opening(Of main.frm_Etc_BookID_Detail)(Sub() ClickCell(search, "走れメロス", "詳細"), "Btn_Exit")
+            Assert.NotNull(detail)
+            Assert.Contains("走れメロス", detail.Controls.OfType(Of TextBox)().Single().Text)
         Finally
             frame.Close()
             IO.File.WriteAllText(file, shipped)
@@ -229,10 +233,14 @@ Public Class SearchTests
         Try
             Find(Of TextBox)(search, "txt_Tyosyameir").Focus()
             Spell(search, "にいみ")
+            ' A second search refills the table the grid shows; the grid must still follow clicks.
+            Program.Answering(Sub() Find(Of Button)(search, "but_search").PerformClick())
             Program.Answering(Sub() Find(Of Button)(search, "but_search").PerformClick())
             Dim detail = Opening(Of main.frm_Etc_BookID_Detail)(Sub() ClickCell(search, "手袋を買いに", "詳細"), "Btn_Exit")
             Assert.NotNull(detail)
             Assert.False(detail.Visible)
+            ' Once the detail is closed, the same cell opens it again.
+            Assert.NotNull(Opening(Of main.frm_Etc_BookID_Detail)(Sub() ClickCell(search, "手袋を買いに", "詳細"), "Btn_Exit"))
             Dim page As String = detail.Controls.OfType(Of TextBox)().Single().Text   ' the browser shows the page as text
             For Each shown In {"手袋を買いに", "新美南吉", "みどり書房", "978-4-900002-02-9", "0000100006", "貸出中", main.MC.Str.GetWareki(#12/4/2026#)}
                 Assert.Contains(shown, page)
@@ -320,14 +328,18 @@ Public Class SearchTests
         Dim frame As Form = Nothing
         Dim search = Open("Search14Detail", "1", frame, "Flg_Yoyaku", "0")
         Try
-            Condition(search, 1, "書名", "ごんぎつね")
+            Condition(search, 1, "著者名", "新美")
+            ' A second search refills the table the grid shows; the grid must still follow clicks.
             SearchNow(search)
-            Dim detail = Opening(Of main.frm_Etc_BookID_Detail)(Sub() ClickCell(search, "ごんぎつね", "詳細"), "Btn_Exit")
+            SearchNow(search)
+            Dim detail = Opening(Of main.frm_Etc_BookID_Detail)(Sub() ClickCell(search, "手袋を買いに", "詳細"), "Btn_Exit")
             Assert.NotNull(detail)
             Dim page As String = detail.Controls.OfType(Of TextBox)().Single().Text   ' the browser shows the page as text
-            For Each shown In {"ごんぎつね", "新美南吉", "0000100004", "0000100005", "貸出可能"}
+            For Each shown In {"手袋を買いに", "新美南吉", "0000100006", "貸出中"}
                 Assert.Contains(shown, page)
             Next
+            ' Once the detail is closed, the same cell opens it again.
+            Assert.NotNull(Opening(Of main.frm_Etc_BookID_Detail)(Sub() ClickCell(search, "手袋を買いに", "詳細"), "Btn_Exit"))
         Finally
             frame.Close()
         End Try
