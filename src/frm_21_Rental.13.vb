@@ -26,6 +26,10 @@ Partial Public Class frm_21_Rental
 
         ' Class lending is shown as guest code 0 with a fixed name, and the code box is locked
         ' below so it cannot be edited.
+        ' The class's books go to the book box. The focus moves there before the box gets the "0"
+        ' and is disabled: Mono keeps the focus in a disabled box, and leaving a box holding "0"
+        ' later would blank it (txt_GuestCode_Validating).
+        txt_BooksCode.Focus()
         txt_GuestCode.Text = "0"
 
         txt_Simei.Text = "*クラス貸出*"

@@ -247,6 +247,8 @@ Partial Public Class frm_21_Rental
             '---■Enter/Tabキーの挙動を logic_onepro.vb/Method_KeyPress() から移動
             SelectNextControl(Me.ActiveControl, True, True, True, True)
             e.Handled = True
+            ' The close card (F000000010) has closed the screen while the focus moved on.
+            If Me.IsDisposed Then Exit Sub
 
             '22/10/26
             If Me.ActiveControl.Name = "txt_BooksCode" And txt_GuestCode.TabStop = False Then

@@ -61,7 +61,7 @@ Partial Public Class frm_21_Rental
 					Call keyDownF7()
 				Case "F000000008"
 				Case "F000000009"
-				Case "F0000000010" : keyDownF10()
+				Case "F000000010" : FormInfoClear() : keyDownF10()
 				Case Else
 			End Select
 

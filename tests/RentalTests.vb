@@ -192,9 +192,8 @@ Public Class RentalTests
         Dim frame As Form = Nothing
         Dim counter = OpenCounter("Class", frame, {"UPDATE Ｔ＿基本情報 SET クラス貸出期間 = 21"})
         Try
-            ' F6 is pressed at the book box, after a card (under Mono the focus cannot leave a
-            ' user box holding the class's "0")
-            Scan(counter, "txt_GuestCode", "1001")
+            ' F6 is pressed on the fresh screen, with the focus in the user box
+            Assert.True(Find(Of Control)(counter, "txt_GuestCode").Focused)
             Program.WhenShown(Of main.frm_ClassRental)(
                 Sub() Program.Press(counter, Keys.F6),
                 Sub(dialog)
@@ -210,6 +209,8 @@ Public Class RentalTests
             Assert.Equal({"3", "1"}, {CStr(Loan(100002, "学年")), CStr(Loan(100002, "クラス"))})
             Assert.Equal(Today.AddDays(21), CDate(Loan(100002, "返却予定日")))
             Assert.Equal({"*クラス貸出*", "かりました。"}, {Text(counter, "lbl_Simei"), Text(counter, "lbl_action")})
+            Scan(counter, "txt_BooksCode", "100003")
+            Assert.Equal({"0", "3", "1"}, {CStr(Loan(100003)), CStr(Loan(100003, "学年")), CStr(Loan(100003, "クラス"))})
         Finally
             frame.Close()
         End Try
@@ -235,6 +236,16 @@ Public Class RentalTests
             Program.Press(counter, Keys.F10)
             Program.Pump()
             Assert.True(counter.IsDisposed)
+
+            ' The close card does what F10 does, from the user box and from the book box.
+            counter = Program.OpenFromMenu(frame, "MenuButton1")
+            Scan(counter, "txt_GuestCode", "F000000010")
+            Assert.True(counter.IsDisposed)
+            counter = Program.OpenFromMenu(frame, "MenuButton1")
+            Scan(counter, "txt_GuestCode", "1001")
+            Scan(counter, "txt_BooksCode", "F000000010")
+            Assert.True(counter.IsDisposed)
+            Assert.True(frame.MdiChildren.OfType(Of main.frm_01_Main)().Single().Visible)
         Finally
             frame.Close()
         End Try
