@@ -489,7 +489,12 @@ ByVal e As System.EventArgs _
 
 
         ' The grid lets go of its table before the table is cleared and refilled: a bound grid moves
-        ' its current cell to rows that are gone, and Mono's grid then stays locked.
+        ' its current cell to rows that are gone, and Mono's grid then stays locked. The selected rows
+        ' are let go first, while they still exist: Mono's grid keeps their numbers through the
+        ' rebinding, and the next click or arrow key would look them up among fewer rows.
+        For row As Integer = 0 To tblSearch.Rows.Count - 1
+            Grid_Search.UnSelect(row)
+        Next
         Grid_Search.SetDataBinding(Nothing, "")
         Me.tblSearch.Rows.Clear()
         Me.tblStyle.MappingName = "検索"

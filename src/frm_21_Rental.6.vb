@@ -247,13 +247,15 @@ Partial Public Class frm_21_Rental
             '---■Enter/Tabキーの挙動を logic_onepro.vb/Method_KeyPress() から移動
             SelectNextControl(Me.ActiveControl, True, True, True, True)
             e.Handled = True
-            ' The close card (F000000010) has closed the screen while the focus moved on.
+            ' The close card (F000000010) has closed the screen while the focus moved on, or, below,
+            ' in the book box's own validation.
             If Me.IsDisposed Then Exit Sub
 
             '22/10/26
             If Me.ActiveControl.Name = "txt_BooksCode" And txt_GuestCode.TabStop = False Then
                 txt_BooksCode_Validating(txt_BooksCode, Nothing)
                 txt_BooksCode_Validated(txt_BooksCode, Nothing)
+                If Me.IsDisposed Then Exit Sub
             End If
 
             '---■2008/10/30

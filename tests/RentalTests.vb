@@ -211,6 +211,9 @@ Public Class RentalTests
             Assert.Equal({"*クラス貸出*", "かりました。"}, {Text(counter, "lbl_Simei"), Text(counter, "lbl_action")})
             Scan(counter, "txt_BooksCode", "100003")
             Assert.Equal({"0", "3", "1"}, {CStr(Loan(100003)), CStr(Loan(100003, "学年")), CStr(Loan(100003, "クラス"))})
+            ' The close card after a class loan takes the user back to the menu.
+            Scan(counter, "txt_BooksCode", "F000000010")
+            Assert.True(counter.IsDisposed)
         Finally
             frame.Close()
         End Try
@@ -246,6 +249,11 @@ Public Class RentalTests
             Scan(counter, "txt_BooksCode", "F000000010")
             Assert.True(counter.IsDisposed)
             Assert.True(frame.MdiChildren.OfType(Of main.frm_01_Main)().Single().Visible)
+            ' In return mode the user box is no tab stop, so the book box runs the card itself.
+            counter = Program.OpenFromMenu(frame, "MenuButton1")
+            Program.Press(counter, Keys.F2)
+            Scan(counter, "txt_BooksCode", "F000000010")
+            Assert.True(counter.IsDisposed)
         Finally
             frame.Close()
         End Try

@@ -57,13 +57,17 @@ Public Class SearchTests
         Return Rows(form).Select(Function(r) CStr(r("書名")) & " " & IO.Path.GetFileName(CStr(r("詳細")))).OrderBy(Function(t) t, StringComparer.Ordinal).ToList()
     End Function
 
-    ''' <summary>Clicks the cell of the book in the column shown with that data (a grid click moves CurrentCell).</summary>
-    Private Shared Sub ClickCell(ByVal form As Form, ByVal title As String, ByVal column As String)
+    ''' <summary>
+    ''' Clicks the mouse on the cell of the book in the column shown with that data, or on the row's
+    ''' header when column is Nothing; returns the texts of the message boxes shown.
+    ''' </summary>
+    Private Shared Function ClickCell(ByVal form As Form, ByVal title As String, ByVal column As String) As List(Of String)
         Dim grid = Find(Of DataGrid)(form, "Grid_Search")
         Dim styles = grid.TableStyles(0).GridColumnStyles.Cast(Of DataGridColumnStyle)().ToList()
         Dim row As Integer = Rows(form).FindIndex(Function(r) CStr(r("書名")) = title)
-        grid.CurrentCell = New DataGridCell(row, styles.FindIndex(Function(s) s.MappingName = column))
-    End Sub
+        Dim cell = grid.GetCellBounds(row, Math.Max(0, styles.FindIndex(Function(s) s.MappingName = column)))
+        Return Program.Click(grid, New Drawing.Point(If(column Is Nothing, 5, cell.X + cell.Width \ 2), cell.Y + cell.Height \ 2))
+    End Function
 
     ''' <summary>
     ''' Runs an action that opens a modal form of type T; the form is closed by its button of that name
@@ -231,10 +235,11 @@ Public Class SearchTests
         Dim frame As Form = Nothing
         Dim search = Open("SearchDetail", "0", frame)
         Try
-            Find(Of TextBox)(search, "txt_Tyosyameir").Focus()
-            Spell(search, "にいみ")
-            ' A second search refills the table the grid shows; the grid must still follow clicks.
+            ' A second search refills the table the grid shows. With a row near the end selected by its
+            ' header and fewer rows found, a click must still open the clicked row's book.
             Program.Answering(Sub() Find(Of Button)(search, "but_search").PerformClick())
+            ClickCell(search, CStr(Rows(search).Last()("書名")), Nothing)
+            Find(Of TextBox)(search, "txt_Tyosyameir").Text = "にいみ"   ' the on-screen keyboard is hidden now
             Program.Answering(Sub() Find(Of Button)(search, "but_search").PerformClick())
             Dim detail = Opening(Of main.frm_Etc_BookID_Detail)(Sub() ClickCell(search, "手袋を買いに", "詳細"), "Btn_Exit")
             Assert.NotNull(detail)
@@ -328,9 +333,12 @@ Public Class SearchTests
         Dim frame As Form = Nothing
         Dim search = Open("Search14Detail", "1", frame, "Flg_Yoyaku", "0")
         Try
-            Condition(search, 1, "著者名", "新美")
-            ' A second search refills the table the grid shows; the grid must still follow clicks.
+            ' A second search refills the table the grid shows. With a row near the end selected by a
+            ' click and fewer rows found, a click must still open the clicked row's book.
+            Condition(search, 1, "分類記号", "913")
             SearchNow(search)
+            ClickCell(search, CStr(Rows(search).Last()("書名")), "書名")
+            Condition(search, 1, "著者名", "新美")
             SearchNow(search)
             Dim detail = Opening(Of main.frm_Etc_BookID_Detail)(Sub() ClickCell(search, "手袋を買いに", "詳細"), "Btn_Exit")
             Assert.NotNull(detail)
@@ -356,7 +364,7 @@ Public Class SearchTests
             Assert.Equal("3", Find(Of Label)(reserve, "lbl_BookCode1").Text)
             Assert.Equal("ごんぎつね", Find(Of Label)(reserve, "txt_BookName").Text)
             ' Every copy of 走れメロス is barred from lending.
-            Assert.Equal({"予約できません。"}, Program.Answering(Sub() ClickCell(search, "走れメロス", "予約")))
+            Assert.Equal({"予約できません。"}, ClickCell(search, "走れメロス", "予約"))
         Finally
             frame.Close()
         End Try
