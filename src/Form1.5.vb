@@ -226,6 +226,8 @@ Partial Public Class Form1
         Grid_Search.TableStyles(0).RowHeaderWidth = 25
 
         Grid_Search.TableStyles(0).AllowSorting = False
+        ' Mono's grid sorts on a header click by its own AllowSorting only, not by its table style's.
+        Grid_Search.AllowSorting = False
         Grid_Search.AllowDrop = False
         Grid_Search.ReadOnly = True
 

@@ -472,6 +472,8 @@ Partial Public Class frm_14_Search
         ' Item(0) is tblStyle, the only style added above.
         Grid_Search.TableStyles.Item(0).RowHeaderWidth = 25
         Grid_Search.TableStyles.Item(0).AllowSorting = False
+        ' Mono's grid sorts on a header click by its own AllowSorting only, not by its table style's.
+        Grid_Search.AllowSorting = False
         Grid_Search.AllowDrop = False
         Grid_Search.ReadOnly = True
 
@@ -559,6 +561,9 @@ Partial Public Class frm_14_Search
         oDa.Fill(dtSet, "検索")
         '//画面項目テーブル設定
         tblSearch = dtSet.Tables("検索")
+        ' The results come through another view. AllowNew is turned off there too, or Mono's grid edits
+        ' a new-row line on entering an empty grid.
+        CType(CType(Me.BindingContext(dtSet, "検索"), CurrencyManager).List, DataView).AllowNew = False
         '//画面項目にバインド
         Grid_Search.SetDataBinding(dtSet, "検索")
 

@@ -244,6 +244,9 @@ Partial Public Class frm_14_Search
 
             tblSearch = dtSet.Tables("検索")
 
+            ' The results come through another view. AllowNew is turned off there too, or Mono's grid edits
+            ' a new-row line on entering an empty grid.
+            CType(CType(Me.BindingContext(dtSet, "検索"), CurrencyManager).List, DataView).AllowNew = False
             '
             Me.Grid_Search.SetDataBinding(dtSet, "検索")
             '

@@ -58,15 +58,20 @@ Public Class SearchTests
     End Function
 
     ''' <summary>
-    ''' Clicks the mouse on the cell of the book in the column shown with that data, or on the row's
-    ''' header when column is Nothing; returns the texts of the message boxes shown.
+    ''' Clicks the mouse on the cell of the book in the column shown with that data, on the row's
+    ''' header when column is Nothing, or on the column's header when title is Nothing; returns the
+    ''' texts of the message boxes shown.
     ''' </summary>
     Private Shared Function ClickCell(ByVal form As Form, ByVal title As String, ByVal column As String) As List(Of String)
         Dim grid = Find(Of DataGrid)(form, "Grid_Search")
         Dim styles = grid.TableStyles(0).GridColumnStyles.Cast(Of DataGridColumnStyle)().ToList()
-        Dim row As Integer = Rows(form).FindIndex(Function(r) CStr(r("書名")) = title)
+        Dim row As Integer = Math.Max(0, Rows(form).FindIndex(Function(r) CStr(r("書名")) = title))
         Dim cell = grid.GetCellBounds(row, Math.Max(0, styles.FindIndex(Function(s) s.MappingName = column)))
-        Return Program.Click(grid, New Drawing.Point(If(column Is Nothing, 5, cell.X + cell.Width \ 2), cell.Y + cell.Height \ 2))
+        Return Program.Click(grid, New Drawing.Point(If(column Is Nothing, 5, cell.X + cell.Width \ 2), If(title Is Nothing, cell.Y - 5, cell.Y + cell.Height \ 2)))
+    End Function
+
+    Private Shared Function Titles(ByVal form As Form) As List(Of String)
+        Return Rows(form).Select(Function(r) CStr(r("書名"))).ToList()
     End Function
 
     ''' <summary>
@@ -239,6 +244,10 @@ Public Class SearchTests
             ' header and fewer rows found, a click must still open the clicked row's book.
             Program.Answering(Sub() Find(Of Button)(search, "but_search").PerformClick())
             ClickCell(search, CStr(Rows(search).Last()("書名")), Nothing)
+            ' A click on a column header leaves the order, so that a row's cells open that row's book.
+            Dim order = Titles(search)
+            ClickCell(search, Nothing, "著者名")
+            Assert.Equal(order, Titles(search))
             Find(Of TextBox)(search, "txt_Tyosyameir").Text = "にいみ"   ' the on-screen keyboard is hidden now
             Program.Answering(Sub() Find(Of Button)(search, "but_search").PerformClick())
             Dim detail = Opening(Of main.frm_Etc_BookID_Detail)(Sub() ClickCell(search, "手袋を買いに", "詳細"), "Btn_Exit")
@@ -322,7 +331,13 @@ Public Class SearchTests
             Condition(search, 1, "ISBN", "49000O201")
             Assert.Equal({"入力形式が違います", "条件に該当する本は、ありません"}, SearchNow(search))
             Assert.Empty(Rows(search))
-            Assert.Equal("蔵書検索　-　[未登録]", Find(Of DataGrid)(search, "Grid_Search").CaptionText)
+            Dim grid = Find(Of DataGrid)(search, "Grid_Search")
+            Assert.Equal("蔵書検索　-　[未登録]", grid.CaptionText)
+            ' A click into the empty grid does nothing; the next search lists its book.
+            Assert.Empty(Program.Click(grid, New Drawing.Point(grid.Width \ 2, grid.Height \ 2)))
+            Condition(search, 1, "ISBN", "4900002014")
+            Assert.Empty(SearchNow(search))
+            Assert.Equal({"ごんぎつね Zoom.bmp"}, Icons(search))
         Finally
             frame.Close()
         End Try
@@ -338,6 +353,10 @@ Public Class SearchTests
             Condition(search, 1, "分類記号", "913")
             SearchNow(search)
             ClickCell(search, CStr(Rows(search).Last()("書名")), "書名")
+            ' A click on a column header leaves the order, so that a row's cells open that row's book.
+            Dim order = Titles(search)
+            ClickCell(search, Nothing, "書名")
+            Assert.Equal(order, Titles(search))
             Condition(search, 1, "著者名", "新美")
             SearchNow(search)
             Dim detail = Opening(Of main.frm_Etc_BookID_Detail)(Sub() ClickCell(search, "手袋を買いに", "詳細"), "Btn_Exit")
