@@ -245,10 +245,29 @@ Partial Public Class frm_21_Rental
                 txt_BooksCode.Text = StrConv(Me.txt_BooksCode.Text, VbStrConv.Narrow, 0)
             End If
             '---■Enter/Tabキーの挙動を logic_onepro.vb/Method_KeyPress() から移動
+            ' Mono validates the box being left while that box still has the focus, so a Focus() on
+            ' it in its Validated code is lost and the Enter's move wins. The move is made without
+            ' validation, and the box left is validated after it, where its Focus() calls hold.
+            Dim leaving As Control = Me.ActiveControl
+            Dim check As New System.ComponentModel.CancelEventArgs
+            txt_GuestCode.CausesValidation = False
+            txt_BooksCode.CausesValidation = False
             SelectNextControl(Me.ActiveControl, True, True, True, True)
+            If leaving Is Me.ActiveControl Then
+                ' No box was left: with the user box locked the book box keeps the focus, and the
+                ' code below validates it.
+            ElseIf leaving Is txt_GuestCode Then
+                txt_GuestCode_Validating(txt_GuestCode, check)
+                If check.Cancel Then txt_GuestCode.Focus() Else txt_GuestCode_Validated(txt_GuestCode, Nothing)
+            ElseIf leaving Is txt_BooksCode Then
+                txt_BooksCode_Validating(txt_BooksCode, check)
+                If check.Cancel Then txt_BooksCode.Focus() Else txt_BooksCode_Validated(txt_BooksCode, Nothing)
+            End If
+            txt_GuestCode.CausesValidation = True
+            txt_BooksCode.CausesValidation = True
             e.Handled = True
-            ' The close card (F000000010) has closed the screen while the focus moved on, or, below,
-            ' in the book box's own validation.
+            ' The close card (F000000010) has closed the screen in the validation of the box left,
+            ' or, below, in the book box's own validation.
             If Me.IsDisposed Then Exit Sub
 
             '22/10/26

@@ -33,11 +33,6 @@ Public Class RentalTests
         Return Program.Press(counter, Keys.Enter)
     End Function
 
-    ''' <summary>Clicks into a box, as the user does when the focus is not where the next scan goes.</summary>
-    Private Shared Sub ClickInto(ByVal counter As Form, ByVal box As String)
-        Program.Click(Find(Of Control)(counter, box), New Drawing.Point(3, 3))
-    End Sub
-
     Private Shared Function Text(ByVal counter As Form, ByVal name As String) As String
         Return Find(Of Control)(counter, name).Text
     End Function
@@ -292,12 +287,18 @@ Public Class RentalTests
             Scan(counter, "txt_GuestCode", "9999")
             Assert.Equal({"ばんごうのせいとはいません。", ""}, {Text(counter, "Mssage"), Text(counter, "txt_Simei")})
 
-            ' the program sends the focus back to the user box but the Enter's move to the book box wins
-            ClickInto(counter, "txt_GuestCode")
+            ' the program sends the focus back to the user box for the next card
+            Scan(counter, "txt_GuestCode", "1002")
+            Assert.Equal(Reading(1002), Text(counter, "txt_Simei"))
+            ' an unknown book keeps the focus in the book box, and the next book goes to the same user
+            Scan(counter, "txt_BooksCode", "999999")
+            Assert.Equal("ばんごうの本はありません。", Text(counter, "Mssage"))
+            Scan(counter, "txt_BooksCode", "100002")
+            Assert.Equal(1002L, Loan(100002))
 
-            ' 999999 unknown, 100007 barred from take-out, 100009 withdrawn, 100010 lost, 100001 on loan to 1001
+            ' 100007 barred from take-out, 100009 withdrawn, 100010 lost, 100001 on loan to 1001: the
+            ' focus goes back to the user box
             Dim refusals As New Dictionary(Of Integer, String) From {
-                {999999, "ばんごうの本はありません。"},
                 {100007, "この本は、かしだすことができません。"},
                 {100009, "この本は、かしだすことができません。"},
                 {100010, "この本は、かしだすことができません。"},
@@ -307,7 +308,7 @@ Public Class RentalTests
                 Scan(counter, "txt_BooksCode", CStr(refusal.Key))
                 Assert.Equal(refusal.Value, Text(counter, "Mssage"))
             Next
-            Assert.Equal(0, CInt(Program.Scalar("SELECT COUNT(*) FROM Ｔ＿貸出 WHERE 生徒番号 = 1002 AND 貸出中フラグ = 1")))
+            Assert.Equal(1, CInt(Program.Scalar("SELECT COUNT(*) FROM Ｔ＿貸出 WHERE 生徒番号 = 1002 AND 貸出中フラグ = 1")))
             Assert.Equal(1001L, Loan(100001))
 
             ' with 自動返却貸出 the copy on loan is returned first and lent
@@ -340,8 +341,8 @@ Public Class RentalTests
             counter = Reopen(frame, "UPDATE Ｔ＿基本情報 SET [最大貸出可能冊数フラグ(生徒）] = 2")
             Scan(counter, "txt_GuestCode", "1001")
             Assert.Equal("貸出冊数の制限をこえています。貸し出せません。4冊目", Text(counter, "Mssage"))
-            Scan(counter, "txt_BooksCode", "100004")
-            Assert.Equal(0, OpenLoans(100004))
+            ' the focus stays in the user box for the next card
+            Assert.True(Find(Of Control)(counter, "txt_GuestCode").Focused)
         Finally
             frame.Close()
         End Try
