@@ -140,7 +140,18 @@ Public Class frm_05_Map
         ' Moving focus away from txt_No raises its Validating and Validated events. Pressing Enter
         ' is therefore what starts the lookup.
         If e.KeyCode = Keys.Enter Then
+            ' Mono validates the box while it still has the focus, so its txt_No.Focus() after the
+            ' lookup is lost and the next scan's Enter presses a button. The move is made without
+            ' validation, and the box is validated after it, where its Focus() holds.
+            Dim leaving As Control = Me.ActiveControl
+            Dim check As New System.ComponentModel.CancelEventArgs
+            txt_No.CausesValidation = False
             Me.SelectNextControl(Me.ActiveControl, True, True, True, True)
+            txt_No.CausesValidation = True
+            If leaving Is txt_No And Not Me.ActiveControl Is txt_No Then
+                txt_No_Validating(txt_No, check)
+                If check.Cancel Then txt_No.Focus() Else txt_No_Validated(txt_No, Nothing)
+            End If
             e.Handled = True
         End If
     End Sub

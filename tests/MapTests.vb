@@ -13,9 +13,12 @@ Public Class MapTests
         Return Program.OpenFromMenu(frame, "MenuButton5")
     End Function
 
+    ''' <summary>A card scan: the number goes into the number box, which must have the focus, and ends with Enter.</summary>
     Private Shared Function Enter(ByVal map As Form, ByVal number As String) As List(Of String)
-        Find(Of TextBox)(map, "txt_No").Text = number
-        Return Program.Answering(Sub() map.ValidateChildren())
+        Dim box As TextBox = Find(Of TextBox)(map, "txt_No")
+        Assert.True(box.Focused, "txt_No does not have the focus")
+        box.Text = number
+        Return Program.Press(map, Keys.Enter)
     End Function
 
     <Fact>
@@ -39,6 +42,9 @@ Public Class MapTests
             Assert.Contains("**生徒氏名1=" & Find(Of Control)(map, "lbl_NameKana").Text, text)
             Assert.Contains("**冊数=12", text)
             Assert.Contains("**日付=" & main.MC.Str.GetWareki(Today), text)
+            ' the box keeps the focus, so the next pupil's card can follow
+            Enter(map, "1005")
+            Assert.Equal(Program.Scalar("SELECT 利用者氏名 FROM Ｔ＿利用者 WHERE 利用者番号 = 1005"), Find(Of Control)(map, "lbl_Name").Text)
 
             Find(Of Button)(map, "Btn_Exit").PerformClick()
             Program.Pump()
@@ -71,6 +77,8 @@ Public Class MapTests
         Try
             Assert.Equal({"このりようカードは、りようできません。"}, Enter(map, "999999"))
             Assert.Equal("", Find(Of Control)(map, "lbl_Name").Text)
+            ' after a message the user clicks back into the box
+            Program.Click(Find(Of Control)(map, "txt_No"), New Drawing.Point(3, 3))
             Assert.Equal({"にゅうりょくされたばんごうが、まちがっています。"}, Enter(map, "12A"))
         Finally
             frame.Close()
