@@ -144,14 +144,11 @@ Public Class frm_05_Map
             ' lookup is lost and the next scan's Enter presses a button. The move is made without
             ' validation, and the box is validated after it, where its Focus() holds.
             Dim leaving As Control = Me.ActiveControl
-            Dim check As New System.ComponentModel.CancelEventArgs
+            ' (txt_No_Validating is empty, so only Validated is run.)
             txt_No.CausesValidation = False
             Me.SelectNextControl(Me.ActiveControl, True, True, True, True)
             txt_No.CausesValidation = True
-            If leaving Is txt_No And Not Me.ActiveControl Is txt_No Then
-                txt_No_Validating(txt_No, check)
-                If check.Cancel Then txt_No.Focus() Else txt_No_Validated(txt_No, Nothing)
-            End If
+            If leaving Is txt_No And Not Me.ActiveControl Is txt_No Then txt_No_Validated(txt_No, Nothing)
             e.Handled = True
         End If
     End Sub
