@@ -191,8 +191,8 @@ Public Class MyDataGridTextBoxColumn
             If Not IsDBNull(obj) Then
                 If CType(obj, String) = "0" Then
                     'セルの背景色を変更
-                    foreBrush = New System.Drawing.SolidBrush(System.Drawing.Color.White)
-                    backBrush = New System.Drawing.SolidBrush(System.Drawing.Color.Black)
+                    foreBrush = System.Drawing.Brushes.White
+                    backBrush = System.Drawing.Brushes.Black
                 End If
             End If
         End If
@@ -295,16 +295,17 @@ Public Class DataGridImageTextBoxColumn
         ' A Nothing value draws nothing at all, not even the background.
         If Not objValue Is Nothing Then
             ' The cell value is used as an image file path.
-            Dim strValue As String = CStr(objValue)
+            Dim strValue As String = Convert.ToString(objValue)
 
             '   取得した値をファイル名として、画像ファイルを開きます。
             Try
                 ' The file is opened on every repaint; a missing file or one that is not an
                 ' image falls back to normal text painting.
-                Dim img As New Bitmap(strValue)
+                Using img As New Bitmap(strValue)
 
-                '   画像ファイルを描画します。
-                g.DrawImage(img, Bounds)
+                    '   画像ファイルを描画します。
+                    g.DrawImage(img, Bounds)
+                End Using
 
             Catch ex As Exception
                 '   画像が存在しない場合は通常の描画を行います。
