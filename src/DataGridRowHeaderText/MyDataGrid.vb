@@ -14,14 +14,15 @@ Namespace DataGridRowHeaderText
             ' call is skipped.
             If Not rowSelecting Or Not ((CType(e.Button, Integer) And MouseButtons.Left) = MouseButtons.Left) Then
                 MyBase.OnMouseMove(e)
-            End If
-            ' In that drag state the base handler runs only off a row-resize border, so the drag
-            ' cannot resize rows.
-            Dim hti As HitTestInfo = HitTest(New Point(e.X, e.Y))
-            If hti.Type = HitTestType.RowResize Then
-
             Else
-                MyBase.OnMouseMove(e)
+                ' In that drag state the base handler runs only off a row-resize border, so the
+                ' drag cannot resize rows.
+                Dim hti As HitTestInfo = HitTest(New Point(e.X, e.Y))
+                If hti.Type = HitTestType.RowResize Then
+
+                Else
+                    MyBase.OnMouseMove(e)
+                End If
             End If
 
         End Sub
