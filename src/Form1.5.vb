@@ -411,6 +411,7 @@ Partial Public Class Form1
 
         Catch ex As Exception
             'V5.1.0.8 export USE
+            MessageBox.Show(ex.Message)
             If cn.State <> ConnectionState.Closed Then
                 cn.Close()
             End If
@@ -423,6 +424,7 @@ Partial Public Class Form1
             cn.Dispose()
         End Try
 
+        tblStyle.MappingName = "検索"
         Grid_Search.SetDataBinding(dtSet, "検索")
 
     End Sub
