@@ -328,6 +328,7 @@ Partial Public Class Form1
             daResult.Fill(dtSet, "検索")
             tblSearch = dtSet.Tables("検索")
         Catch e As Exception
+            MsgBox(e.Message, MsgBoxStyle.OKOnly, "エラー")
             If cn.State <> ConnectionState.Closed Then cn.Close()
             cn.Dispose()
             Exit Function

@@ -106,6 +106,7 @@ Partial Public Class frm_13_Search
 
 
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, "エラー")
             If objConn IsNot Nothing Then
                 objConn.Close()
             End If   'クローズ（確実に）
