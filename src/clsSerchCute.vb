@@ -129,10 +129,11 @@ Public Class ClsSerchCute
             'SELECT文で取得されたレコードから必要なレコードの取得
             dr.Read()
             GetRecCount_OthersBooksNo = CType(dr("レコードカウント"), Long)
-        Catch
+        Catch Ex As Exception
+            MsgBox(Ex.Message)
             If Not dr Is Nothing Then dr.Close()
             If Not Cn Is Nothing Then Cn.Close()
-            ' On error the function returns 0 with no message.
+            ' On error the message is shown and the function returns 0.
             Exit Function
         Finally
             'オブジェクトの解放(データリーダーを閉じる等)
@@ -157,10 +158,11 @@ Public Class ClsSerchCute
             'SELECT文で取得されたレコードから必要なレコードの取得
             dr.Read()
             GetRecCount_OthersGestsNo = CType(dr("レコードカウント"), Long)
-        Catch
+        Catch Ex As Exception
+            MsgBox(Ex.Message)
             If Not dr Is Nothing Then dr.Close()
             If Not Cn Is Nothing Then Cn.Close()
-            ' Any failure is reported as a count of 0.
+            ' Any failure is shown, then reported as a count of 0.
             GetRecCount_OthersGestsNo = 0
             Exit Function
         Finally
