@@ -401,8 +401,8 @@ Public Class frm_01_Main
             FS1 = New System.IO.FileStream(ImagePath & "wellcome2.bmp", IO.FileMode.Open)
             '//  初期画面のモンスター画像
             FS2 = New System.IO.FileStream(ImagePath2, IO.FileMode.Open)
-            Pic1.Image = System.Drawing.Image.FromStream(FS1)
-            Pic2.Image = System.Drawing.Image.FromStream(FS2)
+            Pic1.Image = LoadImageCopy(FS1)
+            Pic2.Image = LoadImageCopy(FS2)
             FS1.Close()
             FS2.Close()
             Me.lbl_01.Text = "きょうは"
@@ -421,8 +421,8 @@ Public Class frm_01_Main
             Dim FS2 As System.IO.FileStream
             FS1 = New System.IO.FileStream(ImagePath & "wellcome.bmp", IO.FileMode.Open)
             FS2 = New System.IO.FileStream(ImagePath & "Medaka.bmp", IO.FileMode.Open)
-            Pic1.Image = System.Drawing.Image.FromStream(FS1)
-            Pic2.Image = System.Drawing.Image.FromStream(FS2)
+            Pic1.Image = LoadImageCopy(FS1)
+            Pic2.Image = LoadImageCopy(FS2)
             FS1.Close()
             FS2.Close()
             Me.lbl_01.Text = "今日は"
@@ -442,6 +442,11 @@ Public Class frm_01_Main
         End If
 
     End Sub
+    Private Function LoadImageCopy(ByVal fs As System.IO.Stream) As System.Drawing.Image
+        Using img As System.Drawing.Image = System.Drawing.Image.FromStream(fs)
+            Return New System.Drawing.Bitmap(img)
+        End Using
+    End Function
     Private Sub MenuButton6_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Application.Exit()
 
@@ -526,8 +531,9 @@ Public Class frm_01_Main
         Try
             ' LinearGradientBrush throws on an empty rectangle, for example when the client area
             ' has zero size. The empty Catch skips the background in that case.
-            Dim b As New System.Drawing.Drawing2D.LinearGradientBrush(Me.ClientRectangle, Color.SpringGreen, Color.White, mode)
-            g.FillRectangle(b, Me.ClientRectangle)
+            Using b As New System.Drawing.Drawing2D.LinearGradientBrush(Me.ClientRectangle, Color.SpringGreen, Color.White, mode)
+                g.FillRectangle(b, Me.ClientRectangle)
+            End Using
         Catch ex As Exception
 
         End Try
@@ -555,6 +561,9 @@ Public Class frm_01_Main
         ' as a shadow.
         e.Graphics.DrawString(T_Text, font, brush, 181, 16)
         e.Graphics.DrawString(T_Text, font, brush_font, 175, 10)
+        font.Dispose()
+        brush.Dispose()
+        brush_font.Dispose()
     End Sub
 
     ''' <summary>
