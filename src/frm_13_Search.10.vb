@@ -531,7 +531,7 @@ Partial Public Class frm_13_Search
 
             If Not Reader Is Nothing Then Reader.Close()
             If Not SelConnect Is Nothing Then SelConnect.Close()
-            Return e.Message
+            Throw
         Finally
 
             ' Finally also runs after the Return statements inside Try, so the reader and
@@ -587,7 +587,7 @@ Partial Public Class frm_13_Search
 
             If Not Reader Is Nothing Then Reader.Close()
             If Not SelConnect Is Nothing Then SelConnect.Close()
-            Return e.Message
+            Throw
         Finally
 
             If Not Reader Is Nothing Then Reader.Close()
@@ -645,7 +645,7 @@ Partial Public Class frm_13_Search
 
             If Not Reader Is Nothing Then Reader.Close()
             If Not SelConnect Is Nothing Then SelConnect.Close()
-            Return e.Message
+            Throw
         Finally
 
             If Not Reader Is Nothing Then Reader.Close()
@@ -700,7 +700,7 @@ Partial Public Class frm_13_Search
 
             If Not Reader Is Nothing Then Reader.Close()
             If Not SelConnect Is Nothing Then SelConnect.Close()
-            Return e.Message
+            Throw
         Finally
 
             If Not Reader Is Nothing Then Reader.Close()
