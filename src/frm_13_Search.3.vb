@@ -108,7 +108,7 @@ Partial Public Class frm_13_Search
             ' seven-column query result (書名, 著者名, 出版社, 詳細, 予約, ID, 帯出禁止カウント), count-4 is 3 and
             ' count-3 is 4, which are the 予約 and 詳細 image columns only when Flg_Yoyaku is 1 and
             ' the 予約 style is present.
-            If x = tblSearch.Columns.Count - 4 Then
+            If Flg_Yoyaku = 1 And x = tblSearch.Columns.Count - 4 Then
                 If InStr(tblSearch.Rows(Grid_Search.CurrentRowIndex).Item(3), "Zoom_3.bmp") > 0 Then
                     MessageBox.Show("よやくできません。", "よやくエラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     ' Moving the current cell off the image column raises this handler again for
@@ -142,7 +142,7 @@ Partial Public Class frm_13_Search
                     Hakkou_Reg_Frm3.ShowDialog()
                 End If
 
-            ElseIf x = tblSearch.Columns.Count - 3 Then
+            ElseIf x = tblSearch.Columns.Count - 3 Or (Flg_Yoyaku <> 1 And x = tblSearch.Columns.Count - 4) Then
                 Dim movedt As New frm_Etc_BookID_Detail2
 
 
@@ -173,6 +173,7 @@ Partial Public Class frm_13_Search
 
         Me.Cursor = System.Windows.Forms.Cursors.WaitCursor
         If tblSearch.Rows.Count = 0 Then
+            Me.Cursor = System.Windows.Forms.Cursors.Arrow
             Exit Sub
         End If
 
@@ -183,7 +184,7 @@ Partial Public Class frm_13_Search
         Grid_Search.Select(Me.BindingContext(dtSet, "検索").Position)
         ' Unselecting the previous row after selecting the new one leaves only one row
         ' highlighted.
-        Grid_Search.UnSelect(lastRow)
+        If lastRow <> Me.BindingContext(dtSet, "検索").Position Then Grid_Search.UnSelect(lastRow)
 
         rowno = 0
         Grid_Search.CaptionText = "本のかず　-　[ " _
@@ -244,7 +245,7 @@ Partial Public Class frm_13_Search
         ' last row, so with 50 rows the position becomes 49 and the caption shows "50 / 50".
         Me.BindingContext(dtSet, "検索").Position = tblSearch.Rows.Count
         Grid_Search.Select(Me.BindingContext(dtSet, "検索").Position)
-        Grid_Search.UnSelect(lastRow)
+        If lastRow <> Me.BindingContext(dtSet, "検索").Position Then Grid_Search.UnSelect(lastRow)
 
         rowno = Me.BindingContext(dtSet, "検索").Position
         Grid_Search.CaptionText = "本のかず　-　[ " _
