@@ -195,7 +195,6 @@ Partial Public Class frm_13_Search
                 Me.cob_start2.Width = 200
                 Me.lbl_start.Visible = True
 
-                Me.txt_start1.ImeMode = ImeMode.Hiragana
                 Me.txt_start2.ImeMode = ImeMode.Hiragana
         End Select
     End Sub
