@@ -163,7 +163,7 @@ Partial Public Class frm_13_Search
                         SQLStr2 = Replace(SQLStr2, "''", "'")
                     Else
                         Select Case SearchKey(1).SearchItemName
-                            Case "登録番号", "除籍番号", "ID", "出版年", "本体価格", "頁数", "分類", "点検フラグ", "不明図書フラグ", "除籍フラグ", "帯出禁止フラグ", "未点検回数", "バーコード印刷済フラグ", "背ラベル印刷済フラグ"
+                            Case "登録番号", "除籍番号", "ID", "出版年", "本体価格", "分類", "点検フラグ", "不明図書フラグ", "除籍フラグ", "帯出禁止フラグ", "未点検回数", "バーコード印刷済フラグ", "背ラベル印刷済フラグ"
                                 SQLStr2 = Replace(SQLStr2, "'", "")
 
                                 SQLStr2 = Replace(SQLStr2, "出版年", "Ｔ＿図書詳細.版年")
@@ -248,7 +248,7 @@ Partial Public Class frm_13_Search
                         SQLStr3 = Replace(SQLStr3, "''", "'")
                     Else
                         Select Case SearchKey(2).SearchItemName
-                            Case "登録番号", "除籍番号", "ID", "出版年", "本体価格", "頁数", "分類", "点検フラグ", "不明図書フラグ", "除籍フラグ", "帯出禁止フラグ", "未点検回数", "バーコード印刷済フラグ", "背ラベル印刷済フラグ"
+                            Case "登録番号", "除籍番号", "ID", "出版年", "本体価格", "分類", "点検フラグ", "不明図書フラグ", "除籍フラグ", "帯出禁止フラグ", "未点検回数", "バーコード印刷済フラグ", "背ラベル印刷済フラグ"
                                 SQLStr3 = Replace(SQLStr3, "'", "")
 
                                 SQLStr3 = Replace(SQLStr3, "出版年", "Ｔ＿図書詳細.版年")
@@ -288,12 +288,12 @@ Partial Public Class frm_13_Search
             If SQLStr3 <> "" Then
                 SQLStr4 = SQLStr4 & SQLStr2 & SearchKey(1).SearchItemJoin
             Else
-                SQLStr4 = SQLStr4 & " OR " & SQLStr2
+                SQLStr4 = SQLStr4 & SQLStr2
             End If
         End If
 
         If SQLStr3 <> "" Then
-            SQLStr4 = SQLStr4 & " OR " & SQLStr3
+            SQLStr4 = IIf(SQLStr2 <> "", SQLStr4 & " OR ", SQLStr4) & SQLStr3
         End If
 
         Return SQLStr4
