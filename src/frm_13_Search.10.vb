@@ -66,7 +66,11 @@ Partial Public Class frm_13_Search
                 Dim f4 As Encoding
                 f4 = Encoding.GetEncoding("Shift_Jis")
                 If f4.GetByteCount(txt_start3.Text) > 254 Then
-                    txt_start3.Text = New String(f4.GetChars(f4.GetBytes(txt_start3.Text), 0, 255))
+                    Dim sCut As String = txt_start3.Text
+                    Do While f4.GetByteCount(sCut) > 255
+                        sCut = sCut.Substring(0, sCut.Length - 1)
+                    Loop
+                    txt_start3.Text = sCut
                     txt_start3.SelectionStart = Len(txt_start3.Text)
                 End If
 

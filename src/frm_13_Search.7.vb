@@ -79,6 +79,7 @@ Partial Public Class frm_13_Search
         End If
         SQLstr = SQLstr & "Ｔ＿図書詳細.ID, " & vbNewLine
         SQLstr = SQLstr & "Ｑ＿貸出可能冊数.帯出禁止カウント, "
+        SQLstr = SQLstr & "Ｑ＿貸出可能冊数.貸出可能冊数, Ｑ＿貸出可能冊数.蔵書数, Ｑ＿貸出可能冊数.貸出冊数, Ｔ＿図書.除籍フラグ, Ｔ＿図書.不明図書フラグ, " & vbNewLine
 
         '検索高速化のため変更 12/12
         SQLstr = SQLstr & "Ｔ＿図書詳細.書名かな, " & vbNewLine
@@ -152,14 +153,22 @@ Partial Public Class frm_13_Search
             Me.txt_start1.ImeMode = System.Windows.Forms.ImeMode.Hiragana
             Dim Enc As System.Text.Encoding = System.Text.Encoding.GetEncoding("Shift_Jis")
             If Enc.GetByteCount(Me.txt_start1.Text) > 254 Then
-                Me.txt_start1.Text = New String(Enc.GetChars(Enc.GetBytes(Me.txt_start1.Text), 0, 254))
+                Dim sCut As String = Me.txt_start1.Text
+                Do While Enc.GetByteCount(sCut) > 254
+                    sCut = sCut.Substring(0, sCut.Length - 1)
+                Loop
+                Me.txt_start1.Text = sCut
                 Me.txt_start1.SelectionStart = Len(Me.txt_start1.Text)
             End If
         ElseIf SRen = "著者名" Then
             Me.txt_start1.ImeMode = System.Windows.Forms.ImeMode.Hiragana
             Dim Enc As System.Text.Encoding = System.Text.Encoding.GetEncoding("Shift_Jis")
             If Enc.GetByteCount(Me.txt_start1.Text) > 254 Then
-                Me.txt_start1.Text = New String(Enc.GetChars(Enc.GetBytes(Me.txt_start1.Text), 0, 254))
+                Dim sCut As String = Me.txt_start1.Text
+                Do While Enc.GetByteCount(sCut) > 254
+                    sCut = sCut.Substring(0, sCut.Length - 1)
+                Loop
+                Me.txt_start1.Text = sCut
                 Me.txt_start1.SelectionStart = Len(Me.txt_start1.Text)
             End If
         ElseIf SRen = "書名ヨミ" Or SRen = "副書名ヨミ" Or SRen = "叢書名ヨミ" Then

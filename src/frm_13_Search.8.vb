@@ -60,7 +60,11 @@ Partial Public Class frm_13_Search
                 Dim Unicode As Encoding = Encoding.GetEncoding("Shift_Jis")
                 Dim byteArray() As Byte = Unicode.GetBytes(txt_start1.Text)
                 If byteArray.Length > 254 Then
-                    txt_start1.Text = (Unicode.GetChars(byteArray, 0, 255))
+                    Dim sCut As String = txt_start1.Text
+                    Do While Unicode.GetByteCount(sCut) > 255
+                        sCut = sCut.Substring(0, sCut.Length - 1)
+                    Loop
+                    txt_start1.Text = sCut
                     txt_start1.SelectionStart = Len(txt_start1.Text)
                 End If
 
@@ -267,7 +271,11 @@ Partial Public Class frm_13_Search
                 Dim Unicode As Encoding = Encoding.GetEncoding("Shift_Jis")
                 Dim byteArray() As Byte = Unicode.GetBytes(txt_start2.Text)
                 If byteArray.Length > 254 Then
-                    txt_start2.Text = (Unicode.GetChars(byteArray, 0, 254))
+                    Dim sCut As String = txt_start2.Text
+                    Do While Unicode.GetByteCount(sCut) > 254
+                        sCut = sCut.Substring(0, sCut.Length - 1)
+                    Loop
+                    txt_start2.Text = sCut
                     txt_start2.SelectionStart = Len(txt_start2.Text)
                 End If
 

@@ -72,7 +72,11 @@ Partial Public Class frm_13_Search
                     '255桁オーバー
                     If iLen > 254 Then
                         '254桁目より後を切り捨て
-                        Me.txt_start2.Text = New String(.GetChars(.GetBytes(Me.txt_start2.Text), 0, 255))
+                        Dim sCut As String = Me.txt_start2.Text
+                        Do While .GetByteCount(sCut) > 255
+                            sCut = sCut.Substring(0, sCut.Length - 1)
+                        Loop
+                        Me.txt_start2.Text = sCut
                         Me.txt_start2.SelectionStart = Len(Me.txt_start2.Text)
                     End If
                 End With
@@ -339,7 +343,11 @@ Partial Public Class frm_13_Search
                     '255桁オーバー
                     If iLen > 254 Then
                         '254桁目より後を切り捨て
-                        Me.txt_start3.Text = New String(.GetChars(.GetBytes(Me.txt_start3.Text), 0, 254))
+                        Dim sCut As String = Me.txt_start3.Text
+                        Do While .GetByteCount(sCut) > 254
+                            sCut = sCut.Substring(0, sCut.Length - 1)
+                        Loop
+                        Me.txt_start3.Text = sCut
                         Me.txt_start3.SelectionStart = Len(Me.txt_start3.Text)
                     End If
                 End With
