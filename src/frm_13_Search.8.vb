@@ -163,9 +163,9 @@ Partial Public Class frm_13_Search
                 Dim Unicode As Encoding = Encoding.GetEncoding("Shift_Jis")
                 Dim byteArray() As Byte = Unicode.GetBytes(txt_start1.Text)
                 If byteArray.Length > 499 Then
-                    ' Text over 499 bytes keeps exactly its first 499 bytes, so here the kept
-                    ' length equals the tested bound.
-                    txt_start1.Text = (Unicode.GetChars(byteArray, 0, 499))
+                    ' Text over 499 bytes keeps its first 500 bytes, so the limit is 500
+                    ' bytes.
+                    txt_start1.Text = (Unicode.GetChars(byteArray, 0, 500))
                     txt_start1.SelectionStart = Len(txt_start1.Text)
                 End If
 
@@ -239,9 +239,9 @@ Partial Public Class frm_13_Search
 
                 Dim Unicode As Encoding = Encoding.GetEncoding("Shift_Jis")
                 Dim byteArray() As Byte = Unicode.GetBytes(txt_start2.Text)
-                ' Here the key is also discarded. Once the box holds 10 bytes, no further key is
-                ' taken and the text is cut back to 10 bytes.
-                If byteArray.Length > 9 Then
+                ' Here the key is also discarded. Once the box holds 10 bytes, no further key but
+                ' backspace is taken and the text is cut back to 10 bytes.
+                If byteArray.Length > 9 And e.KeyChar <> vbBack Then
                     e.Handled = True
                     txt_start2.Text = (Unicode.GetChars(byteArray, 0, 10))
                     ' Assigning Text moves the caret to the start. Putting it back at the end
