@@ -304,9 +304,11 @@ Partial Public Class frm_13_Search
                     iLen = .GetByteCount(Me.txt_start3.Text)
                     '10桁オーバー
                     If iLen > 9 Then
-                        ' Once the text already holds 10 or more bytes, the pressed key is dropped
-                        ' as well as the text being cut.
-                        e.Handled = True
+                        ' Once the text already holds 10 or more bytes, the pressed key other than
+                        ' Backspace is dropped as well as the text being cut.
+                        If Not CStr(e.KeyChar) = vbBack Then
+                            e.Handled = True
+                        End If
                         '10桁目より後を切り捨て
                         Me.txt_start3.Text = New String(.GetChars(.GetBytes(Me.txt_start3.Text), 0, 10))
                         Me.txt_start3.SelectionStart = Len(Me.txt_start3.Text)
