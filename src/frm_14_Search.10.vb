@@ -52,7 +52,11 @@ Partial Public Class frm_14_Search
             Case "書名", "副書名", "叢書名", "著者名"
                 Dim enc As System.Text.Encoding = System.Text.Encoding.GetEncoding("Shift_Jis")
                 If enc.GetByteCount(txt_start3.Text) > 254 Then
-                    txt_start3.Text = New String(enc.GetChars(enc.GetBytes(txt_start3.Text), 0, 255))
+                    Dim cut As String = txt_start3.Text
+                    Do While enc.GetByteCount(cut) > 255
+                        cut = cut.Substring(0, cut.Length - 1)
+                    Loop
+                    txt_start3.Text = cut
                     txt_start3.SelectionStart = Len(txt_start3.Text)
                 End If
 
@@ -472,7 +476,7 @@ Partial Public Class frm_14_Search
             ' エラーの場合
             If rd IsNot Nothing Then rd.Close()
             If cn IsNot Nothing Then cn.Close()
-            Kintai = ex.Message
+            Throw
         Finally
             ' 必ず実行する処理
             If rd IsNot Nothing Then rd.Close()
@@ -524,7 +528,7 @@ Partial Public Class frm_14_Search
             ' エラーの場合
             If rd IsNot Nothing Then rd.Close()
             If cn IsNot Nothing Then cn.Close()
-            ID_Syousai = ex.Message
+            Throw
         Finally
             ' 必ず実行する処理
             If rd IsNot Nothing Then rd.Close()
@@ -577,7 +581,7 @@ Partial Public Class frm_14_Search
             ' エラーの場合
             If rd IsNot Nothing Then rd.Close()
             If cn IsNot Nothing Then cn.Close()
-            Kasidasi_Count = ex.Message
+            Throw
         Finally
             ' 必ず実行する処理
             If rd IsNot Nothing Then rd.Close()
@@ -630,7 +634,7 @@ Partial Public Class frm_14_Search
             ' エラーの場合
             If rd IsNot Nothing Then rd.Close()
             If cn IsNot Nothing Then cn.Close()
-            Count = ex.Message
+            Throw
         Finally
             ' 必ず実行する処理
             If rd IsNot Nothing Then rd.Close()

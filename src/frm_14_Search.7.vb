@@ -345,7 +345,11 @@ Partial Public Class frm_14_Search
 
                     If Bytelen2.GetByteCount(txt_start1.Text) > 254 Then
 
-                        txt_start1.Text = New String(Bytelen2.GetChars(Bytelen2.GetBytes(txt_start1.Text), 0, 254))
+                        Dim cut As String = txt_start1.Text
+                        Do While Bytelen2.GetByteCount(cut) > 254
+                            cut = cut.Substring(0, cut.Length - 1)
+                        Loop
+                        txt_start1.Text = cut
                         txt_start1.SelectionStart = Len(txt_start1.Text)
 
 

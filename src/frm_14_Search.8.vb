@@ -303,7 +303,11 @@ Partial Public Class frm_14_Search
                 txt_start2.ImeMode = System.Windows.Forms.ImeMode.Hiragana
                 Dim ran3 As System.Text.Encoding = System.Text.Encoding.GetEncoding("Shift_Jis")
                 If ran3.GetByteCount(txt_start2.Text) > 254 Then
-                    txt_start2.Text = ran3.GetChars(ran3.GetBytes(txt_start2.Text), 0, 254)
+                    Dim cut As String = txt_start2.Text
+                    Do While ran3.GetByteCount(cut) > 254
+                        cut = cut.Substring(0, cut.Length - 1)
+                    Loop
+                    txt_start2.Text = cut
                     txt_start2.SelectionStart = Len(txt_start2.Text)
                 End If
             Case "書名ヨミ", "副書名ヨミ", "叢書名ヨミ", "著者名ヨミ"

@@ -454,7 +454,11 @@ Partial Public Class frm_14_Search
                 If SjisEnc.GetByteCount(txt_start3.Text) > 254 Then
                     ' Up to 254 bytes are kept before the key is added, so the character just
                     ' typed can take the text one character past 254 bytes.
-                    txt_start3.Text = New String(SjisEnc.GetChars(SjisEnc.GetBytes(txt_start3.Text), 0, 254))
+                    Dim cut As String = txt_start3.Text
+                    Do While SjisEnc.GetByteCount(cut) > 254
+                        cut = cut.Substring(0, cut.Length - 1)
+                    Loop
+                    txt_start3.Text = cut
                     txt_start3.SelectionStart = Len(txt_start3.Text)
                 End If
 
