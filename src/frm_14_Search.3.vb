@@ -229,6 +229,7 @@ Partial Public Class frm_14_Search
 
         '//データが存在しない時はgridイベント処理を行わない/////////////////
         If tblSearch.Rows.Count = 0 Then
+            Cursor = Cursors.Arrow
             Exit Sub
         End If
 
@@ -521,7 +522,6 @@ Partial Public Class frm_14_Search
         ' Keep this identical to the 詳細 expression in the select list. A select expression that is
         ' not aggregated has to appear in GROUP BY.
         strSQL += "(IIF(Ｑ＿貸出可能冊数.貸出可能冊数>0,'" & ImgPath & "Zoom.bmp',IIF(Ｑ＿貸出可能冊数.貸出可能冊数=0 AND Ｑ＿貸出可能冊数.帯出禁止カウント>0,'" & ImgPath & "Zoom_2.bmp',IIF(Ｑ＿貸出可能冊数.蔵書数>1 AND Ｑ＿貸出可能冊数.貸出冊数>0,'" & ImgPath & "Zoom_4.bmp',IIF(Ｔ＿図書.除籍フラグ=1 AND Ｔ＿図書.不明図書フラグ=0,'" & ImgPath & "Zoom_2.bmp',IIF(Ｔ＿図書.除籍フラグ=0 AND Ｔ＿図書.不明図書フラグ=1,'" & ImgPath & "Zoom_2.bmp',IIF(Ｑ＿貸出可能冊数.貸出可能冊数>0,'" & ImgPath & "Zoom.bmp',IIF(Ｑ＿貸出可能冊数.帯出禁止カウント>0 ,'" & ImgPath & "Zoom.bmp','" & ImgPath & "Zoom_4.bmp')))))))), " & vbCrLf
-        strSQL += "('" & ImgPath & "Zoom.jpg'), " & vbCrLf
         strSQL += "Ｔ＿図書詳細.ID, " & vbCrLf
         strSQL += "Ｑ＿貸出可能冊数.帯出禁止カウント, "
         ' 書名かな and 著者名かな are grouped even though they are not selected. That way the ORDER BY keys
