@@ -20,10 +20,9 @@ Partial Public Class frm_14_Search
                 Me.cob_start1.Visible = False
                 Me.lbl_3.Visible = False
                 Me.txt_start1.Visible = False
-                ' lbl_start is shared by all three rows, so whichever handler ran last decides
-                ' whether it shows. Blanking any one row hides it even while other rows still hold
-                ' a field.
-                Me.lbl_start.Visible = False
+                ' lbl_start is shared by all three rows, so blanking this row hides it only when
+                ' the other rows are blank too.
+                Me.lbl_start.Visible = (Me.cob_item2.Text <> "" OrElse Me.cob_item3.Text <> "")
 
                 Me.txt_start1.ImeMode = Windows.Forms.ImeMode.Off
                 Me.txt_start2.ImeMode = Windows.Forms.ImeMode.Off
@@ -133,7 +132,6 @@ Partial Public Class frm_14_Search
                 Me.lbl_start.Visible = True
 
                 Me.txt_start1.ImeMode = Windows.Forms.ImeMode.Hiragana
-                Me.txt_start2.ImeMode = Windows.Forms.ImeMode.Hiragana
         End Select
     End Sub
 
@@ -152,8 +150,8 @@ Partial Public Class frm_14_Search
                 Me.cob_start2.Visible = False
                 Me.lbl_4.Visible = False
                 Me.txt_start2.Visible = False
-                ' Hides the shared lbl_start for all rows, not just row 2.
-                Me.lbl_start.Visible = False
+                ' Hides the shared lbl_start only when rows 1 and 3 are blank too.
+                Me.lbl_start.Visible = (Me.cob_item1.Text <> "" OrElse Me.cob_item3.Text <> "")
 
             Case "登録番号", "出版年", "頁数", "大きさ", "本体価格", "受入金額", "除籍番号", "未点検回数"
                 Me.txt_Date3.Visible = False
@@ -242,7 +240,6 @@ Partial Public Class frm_14_Search
 
                 Me.lbl_start.Visible = True
 
-                Me.txt_start1.ImeMode = Windows.Forms.ImeMode.Hiragana
                 Me.txt_start2.ImeMode = Windows.Forms.ImeMode.Hiragana
         End Select
     End Sub
@@ -260,8 +257,8 @@ Partial Public Class frm_14_Search
                 Me.txt_start3.Visible = False
                 Me.cob_start3.Visible = False
                 Me.lbl_6.Visible = False
-                ' Hides the shared lbl_start for all rows, not just row 3.
-                Me.lbl_start.Visible = False
+                ' Hides the shared lbl_start only when rows 1 and 2 are blank too.
+                Me.lbl_start.Visible = (Me.cob_item1.Text <> "" OrElse Me.cob_item2.Text <> "")
 
             Case "登録番号", "出版年", "頁数", "大きさ", "本体価格", "受入金額", "除籍番号", "未点検回数"
 
@@ -287,7 +284,7 @@ Partial Public Class frm_14_Search
 
                 Me.lbl_start.Visible = True
 
-                Me.txt_Date3.ImeMode = Windows.Forms.ImeMode.Off
+                Me.txt_Date5.ImeMode = Windows.Forms.ImeMode.Off
                 Exit Sub
 
             Case "媒体種別", "財源", "不明本", "除籍本", "持ち出し禁止", "バーコード印刷済フラグ", _
@@ -319,6 +316,20 @@ Partial Public Class frm_14_Search
                 Me.cob_start3.Width = 200
 
                 Me.txt_start3.ImeMode = Windows.Forms.ImeMode.KatakanaHalf
+                Exit Sub
+
+            Case "ISBN"
+
+                Me.txt_Date5.Visible = False
+                Me.txt_start3.Width = 234
+                Me.txt_start3.Visible = True
+
+                Me.lbl_6.Visible = False
+                Me.cob_start3.Visible = False
+                Me.lbl_start.Visible = True
+                Me.cob_start3.Width = 200
+
+                Me.txt_start3.ImeMode = Windows.Forms.ImeMode.Off
                 Exit Sub
 
             Case Else
