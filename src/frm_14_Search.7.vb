@@ -262,6 +262,7 @@ Partial Public Class frm_14_Search
 
 
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, "エラー")
             If Not cn Is Nothing Then
                 cn.Close()
             End If
@@ -304,7 +305,7 @@ Partial Public Class frm_14_Search
                 Bytelen1 = System.Text.Encoding.GetEncoding("Shift_Jis")
                 If Bytelen1.GetByteCount(txt_start1.Text) > 9 Then
 
-                    e.Handled = True
+                    If e.KeyChar <> ControlChars.Back Then e.Handled = True
                     '
                     txt_start1.Text = New String(Bytelen1.GetChars(Bytelen1.GetBytes(txt_start1.Text), 0, 10))
 
