@@ -75,7 +75,11 @@ Partial Public Class frm_14_Search
                 Dim ran3 As System.Text.Encoding = System.Text.Encoding.GetEncoding("Shift_Jis")
                 ' 254 bytes holds 127 full-width characters or 254 half-width ones.
                 If ran3.GetByteCount(txt_start1.Text) > 254 Then
-                    txt_start1.Text = ran3.GetChars(ran3.GetBytes(txt_start1.Text), 0, 255)
+                    Dim cut As String = txt_start1.Text
+                    Do While ran3.GetByteCount(cut) > 255
+                        cut = cut.Substring(0, cut.Length - 1)
+                    Loop
+                    txt_start1.Text = cut
                     txt_start1.SelectionStart = Len(txt_start1.Text)
                 End If
             Case "書名ヨミ", "副書名ヨミ", "叢書名ヨミ", "著者名ヨミ"
@@ -273,7 +277,7 @@ Partial Public Class frm_14_Search
                 End If
 
                 Dim ran1 As System.Text.Encoding = System.Text.Encoding.GetEncoding("Shift_Jis")
-                If ran1.GetByteCount(txt_start2.Text) > 9 Then
+                If ran1.GetByteCount(txt_start2.Text) > 9 And Not e.KeyChar = vbBack Then
                     ' Once over the limit, the pending key is dropped as well, so typing no longer
                     ' grows the text.
                     e.Handled = True
