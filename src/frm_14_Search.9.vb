@@ -95,9 +95,13 @@ Partial Public Class frm_14_Search
                 SjisEnc = System.Text.Encoding.GetEncoding("Shift_Jis")
                 ''入力された文字バイト数取得
                 If SjisEnc.GetByteCount(txt_start2.Text) > 254 Then
-                    ' Text over 254 bytes keeps its first 255, which is at most 127 full-width
-                    ' characters plus one more byte.
-                    txt_start2.Text = New String(SjisEnc.GetChars(SjisEnc.GetBytes(txt_start2.Text), 0, 255))
+                    ' Text over 254 bytes keeps at most its first 255, without splitting a
+                    ' full-width character.
+                    Dim cut As String = txt_start2.Text
+                    Do While SjisEnc.GetByteCount(cut) > 255
+                        cut = cut.Substring(0, cut.Length - 1)
+                    Loop
+                    txt_start2.Text = cut
                     txt_start2.SelectionStart = Len(txt_start2.Text)
                 End If
 
@@ -407,8 +411,9 @@ Partial Public Class frm_14_Search
 
                 If SjisEnc.GetByteCount(txt_start3.Text) > 9 Then
                     ' Only this branch also drops the key when the text is over the limit. Once
-                    ' the text passes 9 bytes, it is cut to 10 and the new character is refused.
-                    e.Handled = True
+                    ' the text passes 9 bytes, it is cut to 10 and the new character, other than
+                    ' Backspace, is refused.
+                    If e.KeyChar <> vbBack Then e.Handled = True
                     txt_start3.Text = New String(SjisEnc.GetChars(SjisEnc.GetBytes(txt_start3.Text), 0, 10))
                     txt_start3.SelectionStart = Len(txt_start3.Text)
                 End If
