@@ -254,7 +254,7 @@ Partial Public Class frm_21_Rental
             Debug.WriteLine("貸出冊数取得：" & (System.Environment.TickCount - iEnvironmentTck).ToString & "ミリ秒")
         Catch
             If Cn.State = ConnectionState.Open Then Cn.Close()
-            Return Nothing
+            Throw
         Finally
             If Cn.State = ConnectionState.Open Then Cn.Close()
             SQL.Parameters.Clear()
