@@ -152,6 +152,12 @@ Partial Public Class frm_21_Rental
 
         Catch ex As Exception
             '例外発生時に実施する処理
+            txt_KojinKasidasi.Text = ""
+            Dim errStr As String
+            errStr = vbCrLf & vbCrLf & Now & ":" & ex.ToString & " :Class_Count"
+            Dim sw As New IO.StreamWriter(Application.StartupPath & "\SPJr_ERR.txt", True, System.Text.Encoding.Default)
+            sw.Write(errStr)
+            sw.Close()
             If Not Reader Is Nothing Then
                 Reader.Close()
             End If
