@@ -76,6 +76,7 @@ Partial Public Class frm_21_Rental
             If Cn.State = ConnectionState.Open Then
                 Cn.Close()
             End If
+            SQL.Parameters.Clear()
 
         End Try
 
@@ -395,7 +396,7 @@ Partial Public Class frm_21_Rental
         End If
 
         If IsDate(m_gBaseInfo.gTotal2.Total2Start) AndAlso IsDate(m_gBaseInfo.gTotal2.Total2End) Then
-            If Format(dtp_Now.Value, "yyyy/MM/dd") >= DateValue(m_gBaseInfo.gTotal3.Total3Start) AndAlso Format(dtp_Now.Value, "yyyy/MM/dd") <= DateValue(m_gBaseInfo.gTotal3.Total3End) Then
+            If Format(dtp_Now.Value, "yyyy/MM/dd") >= DateValue(m_gBaseInfo.gTotal2.Total2Start) AndAlso Format(dtp_Now.Value, "yyyy/MM/dd") <= DateValue(m_gBaseInfo.gTotal2.Total2End) Then
                 Overlap_Total_Yes = True
 
             End If
