@@ -465,10 +465,13 @@ Partial Public Class frm_21_Rental
 
             DR = SQL.ExecuteReader
 
-            DR.Read()
+            If DR.Read() = False Then
+                YoyakuBook2 = False
+                Exit Function
+            End If
 
             ' Riyousya_Ck is compared only with the earliest reserver of the registration number.
-            ' With no reservation row, the read throws and the function returns False.
+            ' With no reservation row, the function returns False.
             If Riyousya_Ck = CDbl(CStr(DR.Item("生徒番号"))) Then
                 YoyakuBook2 = True
             Else
