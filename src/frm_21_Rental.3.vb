@@ -335,9 +335,9 @@ Partial Public Class frm_21_Rental
                 txt_GuestCode.Focus()
                 Mssage.BackColor = System.Drawing.Color.LightYellow
             End If
+            T_LibraryMessage = GetLibraryMessage() '貸出・返却の目的から外れるメッセージを表示
             Mssage.Text = T_LibraryMessage
             Chenge_Color(1)
-            T_LibraryMessage = GetLibraryMessage() '貸出・返却の目的から外れるメッセージを表示
         End If
 
         '*****他館から予約分の貸出*****
@@ -391,6 +391,7 @@ Partial Public Class frm_21_Rental
                     End If
                 End While
             End With
+            xmlTxtReader.Close()
         End If
         Cn.ConnectionString = MC.Str.GetServerConnection
         Cn2.ConnectionString = MC.Str.GetKanendoConnection
