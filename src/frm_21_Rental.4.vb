@@ -90,6 +90,7 @@ Partial Public Class frm_21_Rental
         Else
             strSQL = strSQL & "Where Ｔ＿貸出.生徒番号=0 AND Ｔ＿貸出.学科=@Gakka AND Ｔ＿貸出.学年=@Gakunen AND Ｔ＿貸出.クラス=@Class "
         End If
+        strSQL &= "AND" & StrHenkyaku
 
         '--- 貸出中日付降順
         strSQL &= "ORDER BY Ｔ＿貸出.貸出中フラグ ASC, Ｔ＿貸出.返却予定日 DESC, Ｔ＿貸出.貸出年月日 DESC, Ｔ＿貸出.登録番号 ASC "
@@ -316,7 +317,7 @@ Partial Public Class frm_21_Rental
         If txt_GuestCode.Text <> "0" Then
             strSQL = strSQL & "WHERE Ｔ＿貸出.生徒番号=" & INSTUDENTNO2 & " "
         Else
-            strSQL = strSQL & "WHERE Ｔ＿貸出.学科=@Gakka AND Ｔ＿貸出.学年=@Gakunen AND Ｔ＿貸出.クラス=@Class "
+            strSQL = strSQL & "WHERE Ｔ＿貸出.生徒番号=0 AND Ｔ＿貸出.学科=@Gakka AND Ｔ＿貸出.学年=@Gakunen AND Ｔ＿貸出.クラス=@Class "
         End If
 
         strHenkyakuJissekiWhere = ""        ' 返却実績日
@@ -387,6 +388,10 @@ Partial Public Class frm_21_Rental
             Dim ErrMsg As String
 
             ErrMsg = vbCrLf & vbCrLf & Now & ":" & ex.ToString & " :CreateRental_WK1_Kanendo"
+            Dim ErrWriter As StreamWriter
+            ErrWriter = New StreamWriter(Application.StartupPath & "\SPJr_ERR.txt", True, System.Text.Encoding.Default)
+            ErrWriter.Write(ErrMsg)
+            ErrWriter.Close()
 
             If Not myReader Is Nothing Then myReader.Close()
             If Cn2.State = ConnectionState.Open Then
