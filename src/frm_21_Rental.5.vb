@@ -209,6 +209,9 @@ Partial Public Class frm_21_Rental
                     Me.dgHistory.CurrentCell = New DataGridCell(dgHistory.CurrentCell.RowNumber, 0)
                 End If
             Else
+                If (txt_GuestCode.Text) <> "" Then
+                    strStudentCode = txt_GuestCode.Text
+                End If
                 Call CreateRentalHistory(strStudentCode)
                 Me.txt_GuestCode.Focus()
                 If m_tblRental.Rows.Count > 0 Then
