@@ -509,11 +509,11 @@ Partial Public Class frm_21_Rental
             ' shown.
             If Mssage.Text <> "" And lbl_Simei.Text <> "*クラス貸出*" Then        '他にもっていたらどうしようもない。あきらめる。
                 Mssage.Text = ""
-                Mssage.Text = reader.Item("メッセージ")
+                Mssage.Text = reader.Item("メッセージ").ToString
                 Chenge_Color(4)
             ElseIf lbl_Simei.Text <> "*クラス貸出*" Then      '利用者の表示は「返しなさい」をだす
                 Mssage.Text = ""
-                Mssage.Text = reader.Item("メッセージ")
+                Mssage.Text = reader.Item("メッセージ").ToString
                 Chenge_Color(4)
             End If
             Exit Try    'Tryを抜ける

@@ -87,6 +87,7 @@ Partial Public Class frm_21_Rental
         Dim SDR As SqlDataReader
         Dim intTick As Integer = System.Environment.TickCount
         Dim intTick2 As Integer = System.Environment.TickCount
+        Dim blnIdSet As Boolean = False
 
         Dim message As String
         Dim strsql As String = "SELECT Ｔ＿図書詳細.書名, "
@@ -182,6 +183,7 @@ Partial Public Class frm_21_Rental
             Jyoseki = SDR.Item("除籍フラグ") 'Add 2008/06/12
             cFumei = SDR.Item("不明図書フラグ") 'Add 2008/06/12
             Me.Id = CInt(SDR.Item("ID"))
+            blnIdSet = True
 
             '10ケタ請求番号
             If SDR.Item("媒体種別") Is DBNull.Value = True Then
@@ -212,14 +214,13 @@ Partial Public Class frm_21_Rental
             Exit Function
         Finally
             ' Finally runs on every exit, including the not-found, barred and error returns, so
-            ' the reservation count is fetched with whatever Me.Id holds at that point, which may
-            ' be the previous book's ID.
+            ' the reservation count is fetched only once Me.Id has been set from this lookup.
             If Cn.State <> ConnectionState.Closed Then
                 Cn.Close()
             End If
 
             '予約件数取得
-            If txt_GuestCode.Text <> "" Then
+            If txt_GuestCode.Text <> "" AndAlso blnIdSet Then
                 intTick2 = System.Environment.TickCount
                 YOYAKU_CNT = m_clsResql.getYayakuDataCount2(Me.Id, txt_GuestCode.Text, m_Connection, Nothing)
 
@@ -551,7 +552,9 @@ Partial Public Class frm_21_Rental
                 If myMessage.Trim.Length <> 0 Then
                     myMessage = myMessage & ""
                 End If
-                myMessage = myMessage & CStr(SDR.Item("メッセージ")).ToString
+                If SDR.Item("メッセージ") Is DBNull.Value = False Then
+                    myMessage = myMessage & CStr(SDR.Item("メッセージ")).ToString
+                End If
             End While
 
         Catch ex As Exception
