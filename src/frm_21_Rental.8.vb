@@ -375,7 +375,7 @@ _OverIf:
         Dim num As Double
 		Dim BookNo As String
 
-        txt_BooksCode.Text.Trim()
+        txt_BooksCode.Text = txt_BooksCode.Text.Trim()
 
 
         If txt_BooksCode.Text = "" Then
