@@ -4,8 +4,8 @@ Partial Public Class frm_21_Rental
     Inherits System.Windows.Forms.Form
 
     ''' <summary>
-    ''' Sets 貸出中フラグ to 0 on every Ｔ＿貸出 row of this registration number. The log line holds the time
-    ''' and the number but not the exception text. The connection is closed on both paths.
+    ''' Sets 貸出中フラグ to 0 on every Ｔ＿貸出 row of this registration number. The log line holds the time,
+    ''' the number and the exception text. The connection is closed on both paths.
     ''' </summary>
     Private Function GetRentalSerch(ByVal TourokuNo As Long) As Object
         Dim ds As New DataSet("貸出")
@@ -26,7 +26,7 @@ Partial Public Class frm_21_Rental
             SQL.ExecuteNonQuery()
         Catch ex As Exception
             Dim strERRMSG As String
-            strERRMSG = vbNewLine & vbNewLine & Now & ":" & TourokuNo.ToString & " :GetRentalSerch"
+            strERRMSG = vbNewLine & vbNewLine & Now & ":" & TourokuNo.ToString & ":" & ex.ToString & " :GetRentalSerch"
             ' True appends to the log file instead of overwriting it.
             Dim writer As New System.IO.StreamWriter(Application.StartupPath & "\SPJr_GetRentalSerch_ERR.txt", True, System.Text.Encoding.Default) '追加書き込み
             writer.Write(strERRMSG)
@@ -159,11 +159,12 @@ Partial Public Class frm_21_Rental
                                 If SerchKasidasiSassuu("", Nothing) = False Then
                                     ''''Add 07/9/29 Start
                                     If Group_Code.Visible = False Then
-                                        txt_AllCode.Text = ""
+                                        txt_GuestCode.Text = ""
+                                        txt_BooksCode.Text = ""
                                         lbl_Simei.Text = ""
                                         lbl_siryoumei.Text = ""
                                         lbl_action.Text = ""
-                                        txt_AllCode.Focus()
+                                        txt_GuestCode.Focus()
                                         Exit Function
                                     Else
                                         ''''Add 07/9/29 End
@@ -228,11 +229,12 @@ Partial Public Class frm_21_Rental
                                 If SerchKasidasiSassuu("", Nothing) = False Then
                                     ''''Add 07/9/29 Start
                                     If Group_Code.Visible = False Then
-                                        txt_AllCode.Text = ""
+                                        txt_GuestCode.Text = ""
+                                        txt_BooksCode.Text = ""
                                         lbl_Simei.Text = ""
                                         lbl_siryoumei.Text = ""
                                         lbl_action.Text = ""
-                                        txt_AllCode.Focus()
+                                        txt_GuestCode.Focus()
                                         Exit Function
                                     Else
                                         ''''Add 07/9/29 End
