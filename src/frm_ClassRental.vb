@@ -38,6 +38,7 @@ Public Class frm_ClassRental
                 If School_xml.LocalName = "Flg_Cancel" Then Flg_Cancel = School_xml.ReadString
                 If School_xml.LocalName = "Flg_YmdRep" Then Flg_YmdRep = School_xml.ReadString
             End While
+            School_xml.Close()
         End If
 
         Cn.ConnectionString = MC.Str.GetServerConnection()
@@ -61,7 +62,7 @@ Public Class frm_ClassRental
         Cn.ConnectionString = Connection
         SQL = Cn.CreateCommand
         SQL.CommandText = SQLstr
-        ' The connection is opened only when closed and is left open for reuse.
+        ' The connection is opened only when closed and is closed again once the list is read.
         If Cn.State = ConnectionState.Closed Then
             Cn.ConnectionString = Connection
             SQL.Connection = Cn
@@ -85,6 +86,8 @@ Public Class frm_ClassRental
                 Me.cmb_Class.Items.AddRange(New Object() {DR("学科グループ") & " - " & DR("学年グループ") & " 年 " & DR("クラスグループ") & " 組 "})
             End If
         Loop
+        DR.Close()
+        Cn.Close()
         Me.cmb_Class.SelectedIndex = 0
 
     End Sub
@@ -172,6 +175,7 @@ Public Class frm_ClassRental
                 Me.SelectNextControl(Me.ActiveControl, True, True, True, True)
                 e.Handled = True
             End If
+            Me.txt_BarCode.Text = ""
         Else
             Me.txt_BarCode.Text = Me.txt_BarCode.Text & e.KeyChar
         End If
