@@ -184,7 +184,7 @@ Public Class frm_Etc_BookID_Detail
         SQL = SQL & "ISNULL(Ｔ＿図書詳細.出版社,'　') AS 出版社, "
         SQL = SQL & "ISNULL(Ｔ＿図書詳細.版年,0) AS 出版年, "
         SQL = SQL & "ISNULL(Ｔ＿図書詳細.頁数,'　') AS 頁数, "
-        SQL = SQL & "ISNULL(Ｔ＿図書詳細.本体価格,'　') AS 本体価格, "
+        SQL = SQL & "ISNULL(CONVERT(nvarchar(20),Ｔ＿図書詳細.本体価格),'　') AS 本体価格, "
         SQL = SQL & "ISNULL(Ｔ＿図書詳細.ISBN,'　') AS ISBN, "
         SQL = SQL & "ISNULL(Ｔ＿図書詳細.内容紹介,'　') AS 内容紹介, "
         SQL = SQL & "ISNULL(Ｔ＿図書詳細.件名,'　') AS 件名 "
@@ -234,10 +234,13 @@ Public Class frm_Etc_BookID_Detail
                     HTML_WK = HTML_WK & "        <TR><TD width='100'>出版年</TD><TD>：</TD><TD>" & HtmlText(dr.Item("出版年")) & "</TD></TR>" & vbCrLf
                 End If
                 HTML_WK = HTML_WK & "        <TR><TD width='100'>頁数</TD><TD>：</TD><TD>" & HtmlText(dr.Item("頁数")) & "</TD></TR>" & vbCrLf
-                ' This value is not passed through HtmlText. CInt throws on the full-width space
-                ' that replaces a null price. The Catch turns that into False, and the rows
-                ' already appended stay in HTML_WK.
-                HTML_WK = HTML_WK & "        <TR><TD width='100'>本体価格</TD><TD>：</TD><TD>" & CInt(CStr(dr.Item("本体価格"))) & "</TD></TR>" & vbCrLf
+                ' A numeric price goes through CInt. The full-width space that replaces a null
+                ' price is passed through HtmlText instead.
+                If IsNumeric(dr.Item("本体価格")) Then
+                    HTML_WK = HTML_WK & "        <TR><TD width='100'>本体価格</TD><TD>：</TD><TD>" & CInt(CStr(dr.Item("本体価格"))) & "</TD></TR>" & vbCrLf
+                Else
+                    HTML_WK = HTML_WK & "        <TR><TD width='100'>本体価格</TD><TD>：</TD><TD>" & HtmlText(dr.Item("本体価格")) & "</TD></TR>" & vbCrLf
+                End If
                 HTML_WK = HTML_WK & "        <TR><TD width='100'>ISBN</TD><TD>：</TD><TD>" & HtmlText(dr.Item("ISBN")) & "</TD></TR>" & vbCrLf
                 HTML_WK = HTML_WK & "        <TR><TD width='100'>内容紹介</TD><TD>：</TD><TD>" & HtmlText(dr.Item("内容紹介")) & "</TD></TR>" & vbCrLf
                 HTML_WK = HTML_WK & "        <TR><TD width='100'>件名</TD><TD>：</TD><TD>" & HtmlText(dr.Item("件名")) & "</TD></TR>" & vbCrLf
