@@ -58,7 +58,7 @@ Partial Public Class frm_Etc_Yoyaku
             strSQL = strSQL & "ISNULL(Ｔ＿図書詳細.書名,'')AS 書名, "
             strSQL = strSQL & "(@ImagePath + 'Delete.jpg') AS 取消, "
             strSQL = strSQL & "ISNULL(Ｔ＿利用者.ふりがな,'')AS ふりがな, "
-            strSQL = strSQL & "Ｔ＿利用者.性別 "
+            strSQL = strSQL & "ISNULL(Ｔ＿利用者.性別,'') AS 性別 "
             strSQL = strSQL & "FROM (Ｔ＿図書 INNER JOIN "
             strSQL = strSQL & "(Ｔ＿予約 LEFT JOIN Ｔ＿利用者 ON Ｔ＿予約.生徒番号 = Ｔ＿利用者.利用者番号) ON Ｔ＿図書.ID = Ｔ＿予約.ID) "
             strSQL = strSQL & "INNER JOIN Ｔ＿図書詳細 ON Ｔ＿予約.ID = Ｔ＿図書詳細.ID "
@@ -274,7 +274,7 @@ Partial Public Class frm_Etc_Yoyaku
             strSQL = strSQL & "ISNULL(Ｔ＿利用者.利用者区分,'0')As 利用者,"
             strSQL = strSQL & "ISNULL(Ｔ＿利用者.利用者,'')AS 利用者区分,"
             strSQL = strSQL & "CASE 性別 WHEN '1' THEN '男' WHEN '2' THEN '女' ELSE '' END,"
-            strSQL = strSQL & "利用者氏名, "
+            strSQL = strSQL & "ISNULL(利用者氏名,'') AS 利用者氏名, "
             strSQL = strSQL & "ふりがな "
             strSQL = strSQL & "FROM Ｔ＿利用者 "
             strSQL = strSQL & "WHERE Ｔ＿利用者.利用者番号=" & IN_U_CODE & " "
@@ -470,6 +470,8 @@ Partial Public Class frm_Etc_Yoyaku
                 oConn.Close()
             End If
 
+            MessageBox.Show(objException.ToString)
+
             SearchBookInfo = False
 
             ' The Finally still closes the reader and connection before returning False.
@@ -581,7 +583,7 @@ Partial Public Class frm_Etc_Yoyaku
                 strSQL = strSQL & "ISNULL(Ｔ＿図書.請求番号,'') AS 請求番号, "
                 strSQL = strSQL & "('******')AS 利用者氏名, "
                 strSQL = strSQL & "('******')AS 利用者番号, "
-                strSQL = strSQL & "('******')AS 利用者, "
+                strSQL = strSQL & "('******')AS 利用者 "
                 strSQL = strSQL & "FROM ((Ｔ＿予約 INNER JOIN Ｔ＿利用者 ON Ｔ＿予約.生徒番号 = Ｔ＿利用者.利用者番号) "
                 strSQL = strSQL & "INNER JOIN Ｔ＿図書詳細 ON Ｔ＿予約.ID = Ｔ＿図書詳細.ID) "
                 strSQL = strSQL & "INNER JOIN Ｔ＿図書 ON Ｔ＿図書詳細.ID = Ｔ＿図書.ID "
@@ -593,7 +595,7 @@ Partial Public Class frm_Etc_Yoyaku
                 strSQL = strSQL & "ISNULL(Ｔ＿図書.請求番号,''), "
                 strSQL = strSQL & "Ｔ＿利用者.利用者氏名, "
                 strSQL = strSQL & "Ｔ＿利用者.利用者番号, "
-                strSQL = strSQL & "Ｔ＿利用者.利用者, "
+                strSQL = strSQL & "Ｔ＿利用者.利用者 "
                 ' This list is newest-first, unlike YoyakuSearch, which is oldest-first.
                 strSQL = strSQL & "ORDER BY Ｔ＿予約.予約日 DESC,"
                 strSQL = strSQL & "Ｔ＿予約.ID ASC"
@@ -605,7 +607,7 @@ Partial Public Class frm_Etc_Yoyaku
                 strSQL = strSQL & "ISNULL(Ｔ＿図書.請求番号,'') AS 請求番号, "
                 strSQL = strSQL & "ISNULL(Ｔ＿利用者.利用者氏名,'') As 利用者氏名, "
                 strSQL = strSQL & "Ｔ＿利用者.利用者番号,"
-                strSQL = strSQL & "ISNULL(Ｔ＿利用者.利用者,'')AS 利用者, "
+                strSQL = strSQL & "ISNULL(Ｔ＿利用者.利用者,'')AS 利用者 "
                 strSQL = strSQL & "FROM ((Ｔ＿予約 INNER JOIN Ｔ＿利用者 ON Ｔ＿予約.生徒番号 = Ｔ＿利用者.利用者番号) "
                 strSQL = strSQL & "INNER JOIN Ｔ＿図書詳細 ON Ｔ＿予約.ID = Ｔ＿図書詳細.ID) "
                 strSQL = strSQL & "INNER JOIN Ｔ＿図書 ON Ｔ＿図書詳細.ID = Ｔ＿図書.ID "
@@ -617,7 +619,7 @@ Partial Public Class frm_Etc_Yoyaku
                 strSQL = strSQL & "ISNULL(Ｔ＿図書.請求番号,''), "
                 strSQL = strSQL & "ISNULL(Ｔ＿利用者.利用者氏名,''), "
                 strSQL = strSQL & "Ｔ＿利用者.利用者番号, "
-                strSQL = strSQL & "ISNULL(Ｔ＿利用者.利用者,''), "
+                strSQL = strSQL & "ISNULL(Ｔ＿利用者.利用者,'') "
                 strSQL = strSQL & "ORDER BY Ｔ＿予約.予約日 DESC,"
                 strSQL = strSQL & "Ｔ＿予約.ID ASC"
             End If
@@ -637,14 +639,14 @@ Partial Public Class frm_Etc_Yoyaku
 
                 Do Until oDataReader.Read = False
 
-                    ' This row has ten values with the borrower number as Double and no cancel
-                    ' image, unlike the twelve-value rows built in YoyakuSearch.
+                    ' This row has ten values with no cancel image, unlike the twelve-value rows
+                    ' built in YoyakuSearch.
                     tblYoyaku.Rows.Add(New Object() {False _
                                                         , CDate(oDataReader("予約日")) _
                                                         , CInt(oDataReader("ID")) _
                                                         , CStr(oDataReader("書名")) _
                                                         , CStr(oDataReader("請求番号")) _
-                                                        , CDbl(oDataReader("利用者番号")) _
+                                                        , CStr(oDataReader("利用者番号")) _
                                                         , CStr(oDataReader("利用者氏名")) _
                                                         , CStr(oDataReader("利用者")) _
                                                         , "" _
@@ -657,8 +659,8 @@ Partial Public Class frm_Etc_Yoyaku
 
             Catch objException As Exception
 
-                ' Errors are swallowed here with no message; the Finally still closes the reader
-                ' and connection.
+                ' The error is shown; the Finally still closes the reader and connection.
+                MessageBox.Show(objException.ToString)
                 Exit Function
 
             Finally
