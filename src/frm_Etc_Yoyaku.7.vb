@@ -78,18 +78,20 @@ Partial Public Class frm_Etc_Yoyaku
                     sjis = ""
                     sjis = CStr(tblYoyaku.Rows(i)(3))
                     sjisBytelen = sjisEnc.GetByteCount(sjis)    'バイト数を返す
-                    ' Titles of 66 or more Shift_JIS bytes are cut to their first 65 bytes. For
-                    ' example, a title of 40 full-width characters is 80 bytes and is cut to 65;
-                    ' the cut can fall inside a two-byte character. The shortened title is written
+                    ' Titles of 66 or more Shift_JIS bytes are cut to at most 65 bytes. For
+                    ' example, a title of 40 full-width characters is 80 bytes and is cut to 64;
+                    ' a two-byte character that would cross the limit is dropped whole. The shortened title is written
                     ' back into tblYoyaku, so any later print of the same row shows the shortened
                     ' form.
                     If sjisBytelen >= 66 Then
-                        sjis = New String(sjisEnc.GetChars(sjisEnc.GetBytes(sjis), 0, 65))
+                        Do While sjisEnc.GetByteCount(sjis) > 65
+                            sjis = sjis.Substring(0, sjis.Length - 1)
+                        Loop
                         tblYoyaku.Rows(i)(3) = sjis
                     End If
                 End If
-                XlsReportCtrl1.Cell("**書名1_" & yoyakuKensu).Value = CStr(tblYoyaku.Rows(i)(3))
-                XlsReportCtrl1.Cell("**書名2_" & yoyakuKensu).Value = CStr(tblYoyaku.Rows(i)(3))
+                XlsReportCtrl1.Cell("**書名1_" & yoyakuKensu).Value = tblYoyaku.Rows(i)(3).ToString()
+                XlsReportCtrl1.Cell("**書名2_" & yoyakuKensu).Value = tblYoyaku.Rows(i)(3).ToString()
 
                 XlsReportCtrl1.Cell("**lbl保管期限" & yoyakuKensu).Value = "保管期限"
                 ' When the deadline box does not hold a date, the 保管期限 cell is left as the
@@ -100,7 +102,9 @@ Partial Public Class frm_Etc_Yoyaku
                 XlsReportCtrl1.Cell("**学校名" & yoyakuKensu).Value = Gakkou.Text
                 XlsReportCtrl1.Cell("**lbl予約本" & yoyakuKensu).Value = "【本のなまえ】"
                 XlsReportCtrl1.Cell("**lbl2_" & yoyakuKensu).Value = "あなたがよやくした本が、かえってきました。"
-                XlsReportCtrl1.Cell("**lbl3_" & yoyakuKensu).Value = MC.Str.GetWareki(DateValue(txt_Kigen.Text)) & "までに、とりにきてください。"
+                If IsDate(txt_Kigen.Text) = True Then
+                    XlsReportCtrl1.Cell("**lbl3_" & yoyakuKensu).Value = MC.Str.GetWareki(DateValue(txt_Kigen.Text)) & "までに、とりにきてください。"
+                End If
                 yoyakuKensu += 1
             End If
         Next
@@ -199,8 +203,8 @@ Partial Public Class frm_Etc_Yoyaku
                     End If
                 End If
 
-                XlsReportCtrl1.Cell("**書名1").Value = CStr(tblYoyaku.Rows(i)(3))
-                XlsReportCtrl1.Cell("**書名2").Value = CStr(tblYoyaku.Rows(i)(3))
+                XlsReportCtrl1.Cell("**書名1").Value = tblYoyaku.Rows(i)(3).ToString()
+                XlsReportCtrl1.Cell("**書名2").Value = tblYoyaku.Rows(i)(3).ToString()
 
                 XlsReportCtrl1.Cell("**保管期限1").Value = wareki
                 XlsReportCtrl1.Cell("**学校名").Value = Gakkou.Text
@@ -276,8 +280,8 @@ Partial Public Class frm_Etc_Yoyaku
                         tblYoyaku.Rows(i)(3) = sjis
                     End If
                 End If
-                XlsReportCtrl1.Cell("**書名1").Value = CStr(tblYoyaku.Rows(i)(3))
-                XlsReportCtrl1.Cell("**書名2").Value = CStr(tblYoyaku.Rows(i)(3))
+                XlsReportCtrl1.Cell("**書名1").Value = tblYoyaku.Rows(i)(3).ToString()
+                XlsReportCtrl1.Cell("**書名2").Value = tblYoyaku.Rows(i)(3).ToString()
                 XlsReportCtrl1.Cell("**保管期限").Value = wareki
                 XlsReportCtrl1.Cell("**学校名").Value = Gakkou.Text
                 yoyakuKensu += 1
