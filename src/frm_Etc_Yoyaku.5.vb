@@ -256,8 +256,8 @@ Partial Public Class frm_Etc_Yoyaku
             oCommand.CommandText = oString
             oCommand.Parameters.Add(New SqlParameter("@予約日", SqlDbType.DateTime))
             oCommand.Parameters("@予約日").Value = Day
-            ' The book ID is sent as smallint, so it must lie between -32768 and 32767.
-            oCommand.Parameters.Add(New SqlParameter("@ID", SqlDbType.SmallInt))
+            ' The book ID is sent as Int, matching the Integer it is converted to.
+            oCommand.Parameters.Add(New SqlParameter("@ID", SqlDbType.Int))
             oCommand.Parameters("@ID").Value = BookID
             oCommand.Parameters.Add(New SqlParameter("@生徒番号", SqlDbType.Float))
             oCommand.Parameters("@生徒番号").Value = SeitoNo
@@ -306,7 +306,7 @@ Partial Public Class frm_Etc_Yoyaku
             oCommand.CommandText = oString
             oCommand.Parameters.Add(New SqlParameter("@予約日", SqlDbType.DateTime))
             oCommand.Parameters("@予約日").Value = Day
-            oCommand.Parameters.Add(New SqlParameter("@ID", SqlDbType.SmallInt))
+            oCommand.Parameters.Add(New SqlParameter("@ID", SqlDbType.Int))
             oCommand.Parameters("@ID").Value = BookID
             oCommand.Parameters.Add(New SqlParameter("@生徒番号", SqlDbType.Float))
             oCommand.Parameters("@生徒番号").Value = SeitoNo

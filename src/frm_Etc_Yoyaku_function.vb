@@ -48,7 +48,9 @@ Partial Public Class frm_Etc_Yoyaku
         If OwnerFormName = "frm_14_Search" OrElse OwnerFormName = "Form1" Then
             oSQL = oSQL & Id & ","
         Else
-            oSQL = oSQL & CInt(BookCODE_ID()) & ","
+            Dim BookId As Integer = CInt(BookCODE_ID())
+            If BookId = 0 Then Exit Function
+            oSQL = oSQL & BookId & ","
         End If
         oSQL = oSQL & SeitoNo & ")"
 
@@ -146,7 +148,8 @@ Partial Public Class frm_Etc_Yoyaku
             If Not (oConn Is Nothing) Then
                 oConn.Close()
             End If
-            Return ex.Message
+            Call MessageBox.Show(ex.Message)
+            Return 0
         Finally
             If Not (oDataReader Is Nothing) Then
                 oDataReader.Close()
@@ -170,15 +173,16 @@ Partial Public Class frm_Etc_Yoyaku
 
         Try
             oCommand.CommandText = oSQL
+            ' This ID always comes from lbl_BookCode1 through BookCODE_ID, whatever OwnerFormName
+            ' is. No rank row is written when the book is not found.
+            Dim BookId As Integer = CInt(BookCODE_ID())
+            If BookId = 0 Then Exit Function
             oCommand.Parameters.Add(New SqlParameter("@予約日", SqlDbType.DateTime))
             oCommand.Parameters("@予約日").Value = NowDate.ToString
 
-            ' SmallInt holds -32768 to 32767; a larger ID throws, and the exception text is
-            ' returned.
-            oCommand.Parameters.Add(New SqlParameter("@ID", SqlDbType.SmallInt))
-            ' This ID always comes from lbl_BookCode1 through BookCODE_ID, whatever OwnerFormName
-            ' is.
-            oCommand.Parameters("@ID").Value = CInt(BookCODE_ID())
+            ' The ID is sent as Int, matching the Integer it is converted to.
+            oCommand.Parameters.Add(New SqlParameter("@ID", SqlDbType.Int))
+            oCommand.Parameters("@ID").Value = BookId
 
             oCommand.Parameters.Add(New SqlParameter("@生徒番号", SqlDbType.Float))
             oCommand.Parameters("@生徒番号").Value = SeitoNo
@@ -221,7 +225,8 @@ Partial Public Class frm_Etc_Yoyaku
                 txt_Code.Focus()
                 Exit Function
             End If
-            YoyakuAdd(SeitoNo, BookCode)
+            Dim AddResult As Object = YoyakuAdd(SeitoNo, BookCode)
+            If AddResult IsNot Nothing Then Call MessageBox.Show(AddResult.ToString())
             txt_Code.Focus()
         Else
             '予約の確認
@@ -273,7 +278,7 @@ Partial Public Class frm_Etc_Yoyaku
                 Sql &= "ISNULL(Ｔ＿図書詳細.書名,'')AS 書名, "
                 Sql &= "(@ImagePath + 'Delete.jpg') AS 取消, "
                 Sql &= "ISNULL(Ｔ＿利用者.ふりがな,'')AS ふりがな, "
-                Sql &= "Ｔ＿利用者.性別 "
+                Sql &= "ISNULL(Ｔ＿利用者.性別,'') AS 性別 "
                 Sql &= "FROM (Ｔ＿図書 INNER JOIN "
                 Sql &= "(Ｔ＿予約 LEFT JOIN Ｔ＿利用者 ON Ｔ＿予約.生徒番号 = Ｔ＿利用者.利用者番号) ON Ｔ＿図書.ID = Ｔ＿予約.ID) "
                 Sql &= "INNER JOIN Ｔ＿図書詳細 ON Ｔ＿予約.ID = Ｔ＿図書詳細.ID "
