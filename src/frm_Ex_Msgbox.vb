@@ -35,7 +35,7 @@ Partial Public Class frm_Ex_Msgbox
 
     Property SetMsg() As String
         Get
-            Dim ret_value As String            'プロパティの戻り値を格納するローカル変数
+            Dim ret_value As String = StrMsg            'プロパティの戻り値を格納するローカル変数
 
             SetMsg = ret_value
         End Get
@@ -50,7 +50,7 @@ Partial Public Class frm_Ex_Msgbox
 
     Property SetMsgType() As Integer
         Get
-            Dim ret_value As Integer            'プロパティの戻り値を格納するローカル変数
+            Dim ret_value As Integer = MsgType            'プロパティの戻り値を格納するローカル変数
 
             SetMsgType = ret_value
         End Get
@@ -74,6 +74,13 @@ Partial Public Class frm_Ex_Msgbox
         '画像ファイルをロード
         Btn_OK.Image = Image.FromFile(Application.StartupPath & "\images\Button_OK.bmp")
         Btn_Quit.Image = Image.FromFile(Application.StartupPath & "\images\Button_Cancel.bmp")
+    End Sub
+
+    Private Sub frm_Ex_Msgbox_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Disposed
+        If Btn_OK.Image IsNot Nothing Then Btn_OK.Image.Dispose()
+        If Btn_Quit.Image IsNot Nothing Then Btn_Quit.Image.Dispose()
+        If PB_1.Image IsNot Nothing Then PB_1.Image.Dispose()
+        If PB_2.Image IsNot Nothing Then PB_2.Image.Dispose()
     End Sub
     ''' <summary>
     ''' Only type 1 loads both pictures and starts the alternation. Types 2 and 3 show a single
