@@ -75,6 +75,14 @@ Public Class RentalTests
             ' one book a card: the next scan is a user card again
             Assert.Equal("", Text(counter, "txt_GuestCode"))
             Assert.True(Find(Of Control)(counter, "txt_GuestCode").Focused)
+
+            ' With no terms set up a book is lent all the same; an empty message row is left out.
+            Program.Scalar("INSERT INTO Ｔ＿メッセージ (ID, 生徒番号, メッセージ) VALUES (1, 1002, NULL), (1, 1002, N'X')")
+            counter = Reopen(frame, "UPDATE Ｔ＿基本情報 SET 集計スタート１ = NULL, 集計エンド１ = NULL, 集計スタート２ = NULL, 集計エンド２ = NULL, 集計スタート３ = NULL, 集計エンド３ = NULL, 集計スタート４ = NULL, 集計エンド４ = NULL")
+            Scan(counter, "txt_GuestCode", "1002")
+            Assert.Equal("X", Text(counter, "Mssage"))
+            Scan(counter, "txt_BooksCode", "100003")
+            Assert.Equal(1002L, Loan(100003))
         Finally
             frame.Close()
         End Try
@@ -370,6 +378,10 @@ Public Class RentalTests
 
             ' flag 2 refuses only a user who still has a book from before this school year
             Program.Scalar("INSERT INTO Ｔ＿貸出 (登録番号, 生徒番号, 貸出中フラグ, 貸出年月日, 返却予定日, 学科, 学年, クラス, 年, 月, 日, 学期, 期間範囲, 時間) VALUES (100011, 1003, 1, '2026/03/01', '2026/03/15', N'4年2組', 0, N'', 2026, 3, 1, N'3学期', N'3_3', N'10:00:000')")
+            ' that book is counted once among the overdue ones
+            counter = Reopen(frame, "UPDATE Ｔ＿基本情報 SET [個人貸出期間フラグ(生徒）] = 0")
+            Scan(counter, "txt_GuestCode", "1003")
+            Assert.Equal("2", Text(counter, "txt_KojinEntai"))
             counter = Reopen(frame, "UPDATE Ｔ＿基本情報 SET [個人貸出期間フラグ(生徒）] = 2")
             Scan(counter, "txt_GuestCode", "1003")
             Assert.Equal({"さくねんにかりたままの本があります。かしだせません。", ""}, {Text(counter, "Mssage"), Text(counter, "txt_GuestCode")})

@@ -77,6 +77,10 @@ Public Class ReservationTests
                 Assert.Equal({Today.ToString("yyyy/MM/dd") & " 1001 佐藤陽翔"}, Listed(window))
                 Assert.Equal("", Find(Of TextBox)(window, "txt_Code").Text)
                 Assert.Equal("", Find(Of TextBox)(window, "txt_Name").Text)
+                ' the next number lists that user's reservations, also with no name or sex recorded
+                Program.Scalar("UPDATE Ｔ＿利用者 SET 利用者氏名 = NULL, 性別 = NULL WHERE 利用者番号 = 1002")
+                Assert.Empty(Enter(window, "txt_Code", "1002"))
+                Assert.Equal({"2026/12/05 1002 "}, Listed(window))
             End Sub)
     End Sub
 

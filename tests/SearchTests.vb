@@ -240,6 +240,8 @@ Public Class SearchTests
         Dim frame As Form = Nothing
         Dim search = Open("SearchDetail", "0", frame)
         Try
+            ' a book with no price recorded shows its whole page
+            Program.Scalar("UPDATE Ｔ＿図書詳細 SET 本体価格 = NULL WHERE 書名 = N'手袋を買いに'")
             ' A second search refills the table the grid shows. With a row near the end selected by its
             ' header and fewer rows found, a click must still open the clicked row's book.
             Program.Answering(Sub() Find(Of Button)(search, "but_search").PerformClick())
@@ -289,6 +291,12 @@ Public Class SearchTests
             ' 蜘蛛の糸 matches too, but its only copy is withdrawn.
             Assert.Equal({"注文の多い料理店 Zoom.bmp", "銀河鉄道の夜 Zoom.bmp"}, Icons(search))
             Assert.Equal("蔵書検索　-　[ 1 / 2 ]", Find(Of DataGrid)(search, "Grid_Search").CaptionText)
+
+            ' A long title is cut to 255 bytes without splitting a full-width character.
+            For row As Integer = 1 To 3
+                Condition(search, row, "書名", New String("あ"c, 128))
+                Assert.Equal(New String("あ"c, 127), Find(Of TextBox)(search, "txt_start" & row).Text)
+            Next
 
             Find(Of Button)(search, "but_Close").PerformClick()
             Program.Pump()
