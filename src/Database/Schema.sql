@@ -39,7 +39,7 @@ CREATE TABLE Ｔ＿基本情報 (
     [個人貸出期間(職員）]               int            NULL,
     [個人貸出期間(生徒）]               int            NULL,
     クラス貸出期間                      int            NULL,
-    -- 0 = no check, 1 = warn, 2 = refuse (frm_21_Rental.11.vb), so int, not bit
+    -- 0 = no check, 1 = warn, 2 = refuse (frm_21_Rental.LoanLimit.vb), so int, not bit
     [最大貸出可能冊数フラグ(職員）]     int            NULL,
     [最大貸出可能冊数フラグ(生徒）]     int            NULL,
     [個人貸出期間フラグ(職員）]         int            NULL,
@@ -52,7 +52,7 @@ CREATE TABLE Ｔ＿基本情報 (
     -- selected with ISNULL(x,'') and never read: kept as text
     ラベル１段印刷                      nvarchar(10)   NULL,
     ラベル３段印刷                      nvarchar(10)   NULL,
-    -- 0 = show returned books too, 1 = hide them (frm_21_Rental.14.vb)
+    -- 0 = show returned books too, 1 = hide them (frm_21_Rental.ReserveMessages.vb)
     貸出実績表示                        int            NULL,
     -- number ranges: ISNULL(…,9999999999) needs a type wider than int
     蔵書スタート番号                    bigint         NULL,
@@ -61,7 +61,7 @@ CREATE TABLE Ｔ＿基本情報 (
     生徒エンド番号                      bigint         NULL,
     不明図書処理回数                    int            NULL,
     登録番号自動表示                    bit            NULL,
-    -- compared with 1 (frm_21_Rental.14.vb / .17.vb)
+    -- compared with 1 (frm_21_Rental.ReserveMessages.vb / .ReserveAndTypes.vb)
     予約表示                            int            NULL,
     予約表示フラグ                      bit            NULL,
     図書記号項目                        nvarchar(50)   NULL,
@@ -111,7 +111,7 @@ CREATE TABLE Ｔ＿基本情報 (
     予約者名表示                        bit            NOT NULL DEFAULT 1,
     その他                              nvarchar(255)  NULL,
     予約保管期限                        int            NULL,
-    -- read with CInt (frm_21_Rental.17.vb)
+    -- read with CInt (frm_21_Rental.ReserveAndTypes.vb)
     予約順優先                          int            NULL
 );
 GO
@@ -119,8 +119,8 @@ GO
 
 -- -----------------------------------------------------------------------------------------------------
 -- Ｔ＿メッセージ : notices. ID = 2 is the library-wide notice (all rows joined in 生徒番号 order:
--- frm_01_Main, frm_21_Rental.7.vb); ID = 1 is a message to one user (生徒番号 = 利用者番号:
--- frm_21_Rental.7.vb, .14.vb). Read only.
+-- frm_01_Main, frm_21_Rental.BookAndMessages.vb); ID = 1 is a message to one user (生徒番号 = 利用者番号:
+-- frm_21_Rental.BookAndMessages.vb, .ReserveMessages.vb). Read only.
 -- -----------------------------------------------------------------------------------------------------
 CREATE TABLE Ｔ＿メッセージ (
     ID                                  int            NOT NULL,
@@ -219,7 +219,7 @@ GO
 -- (frm_21_Rental: 請求番号, 媒体種別, 媒体種別CD and the three flags), the searches (every column below
 -- appears in the keyword search of Form1), the detail screen, the reservation screens and clsSerchCute
 -- (その他登録番号1, an alternative label code). The flags are read as Boolean (frm_Etc_BookID_Detail,
--- frm_21_Rental.7.vb) and compared with 0/1, so bit.
+-- frm_21_Rental.BookAndMessages.vb) and compared with 0/1, so bit.
 -- -----------------------------------------------------------------------------------------------------
 CREATE TABLE Ｔ＿図書 (
     登録番号                            bigint         NOT NULL PRIMARY KEY,
@@ -264,10 +264,10 @@ GO
 -- 登録番号 … 時間; UPDATE of 貸出中フラグ/返却年月日 on return and undo; DELETE on cancel) and read by
 -- nearly every screen. 生徒番号 = Ｔ＿利用者.利用者番号, or 0 for a class loan, which is told apart by
 -- 学科/学年/クラス. 貸出中フラグ: 1 while lent, 0 once returned; read as Boolean and compared with True
--- (frm_21_Rental.4.vb), so bit. 返却年月日 is NULL while lent. 学年 receives the literal 0 when blank.
+-- (frm_21_Rental.LoanWorkTable.vb), so bit. 返却年月日 is NULL while lent. 学年 receives the literal 0 when blank.
 -- 年/月/日/学期/期間範囲/時間 are the statistics fields filled at lending (期間範囲 like '2_12',
 -- 時間 like '10:5:250'). 書名 and 請求番号 are read only from the previous-year database
--- (frm_21_Rental.16.vb, M_KClass). The program inserts without a key, hence the IDENTITY 貸出連番,
+-- (frm_21_Rental.PastYearAndColors.vb, M_KClass). The program inserts without a key, hence the IDENTITY 貸出連番,
 -- which no statement names.
 -- -----------------------------------------------------------------------------------------------------
 CREATE TABLE Ｔ＿貸出 (
@@ -310,7 +310,7 @@ GO
 
 -- -----------------------------------------------------------------------------------------------------
 -- Ｔ＿予約 : reservations of a title (ID = Ｔ＿図書詳細.ID) by a borrower (生徒番号 = 利用者番号).
--- INSERT (予約日, ID, 生徒番号) by frm_Etc_Yoyaku_function and frm_21_Rental.15.vb (undo); DELETE by
+-- INSERT (予約日, ID, 生徒番号) by frm_Etc_Yoyaku_function and frm_21_Rental.UndoAndDates.vb (undo); DELETE by
 -- 予約日+ID+生徒番号 or ID+生徒番号; read by frm_21_Rental and frm_Etc_Yoyaku. 予約日 carries the time
 -- ('yyyy/MM/dd HH:mm:ss') and is matched exactly on delete. Inserted without a key, hence 予約連番.
 -- -----------------------------------------------------------------------------------------------------
@@ -396,7 +396,7 @@ GO
 
 -- -----------------------------------------------------------------------------------------------------
 -- Ｑ＿蔵書_貸出中 : copies that are lent now (one row per copy), with their title ID.
--- frm_21_Rental.17.vb joins it as LEFT JOIN Ｑ＿蔵書_貸出中 ON Ｔ＿予約.ID = Ｑ＿蔵書_貸出中.ID
+-- frm_21_Rental.ReserveAndTypes.vb joins it as LEFT JOIN Ｑ＿蔵書_貸出中 ON Ｔ＿予約.ID = Ｑ＿蔵書_貸出中.ID
 -- WHERE Ｑ＿蔵書_貸出中.貸出中フラグ Is Null, i.e. it keeps reserved titles none of whose copies is out
 -- ("「蔵書_貸出中」に無い「本」"). Also used below by Ｑ＿貸出可能冊数.
 -- -----------------------------------------------------------------------------------------------------
@@ -413,7 +413,7 @@ GO
 -- -----------------------------------------------------------------------------------------------------
 -- Ｑ＿貸出可能冊数 : copy counts per title (ID = Ｔ＿図書.ID = Ｔ＿図書詳細.ID), one row per title.
 -- Used by Form1, frm_13_Search, frm_14_Search (icon CASE: 貸出可能冊数>0, =0, 帯出禁止カウント>0,
--- 蔵書数>1 AND 貸出冊数>0, 不明カウント, 除籍カウント) and frm_21_Rental.7.vb (SELECT 貸出可能冊数 … WHERE ID=n).
+-- 蔵書数>1 AND 貸出冊数>0, 不明カウント, 除籍カウント) and frm_21_Rental.BookAndMessages.vb (SELECT 貸出可能冊数 … WHERE ID=n).
 --   蔵書数           copies neither withdrawn nor missing
 --   貸出冊数         copies lent now
 --   貸出可能冊数     copies neither withdrawn, missing, barred from lending nor lent now
