@@ -43,10 +43,10 @@ Partial Public Class frm_13_Search
             xmlREAD.Close()
         End If
 
-        ' Strubg is put directly in front of the file names with no separator, so it must end in a
-        ' path separator. For example, "C:\Lib\" gives "C:\Lib\Sp_dbv50.mdb". If the settings file
-        ' is missing, Strubg stays Nothing and only the bare file names remain.
-        Connection = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" + Strubg + "Sp_dbv50.mdb"
+        ' Strubg is put directly in front of the file name with no separator, so it must end in a
+        ' path separator. For example, "C:\Lib\" gives "C:\Lib\NarabikaeKensaku.xml". If the settings
+        ' file is missing, Strubg stays Nothing and only the bare file name remains.
+        Connection = MC.Str.GetServerConnection
         KensakuFILENAME = Strubg + "NarabikaeKensaku.xml"
 
         ImagePath = Application.StartupPath & "\Images\"
@@ -411,8 +411,9 @@ Partial Public Class frm_13_Search
         strSQL = strSQL & "FROM (Ｔ＿図書 " & vbCrLf
         strSQL = strSQL & "INNER JOIN Ｔ＿図書詳細 ON Ｔ＿図書.ID = Ｔ＿図書詳細.ID) " & vbCrLf
         strSQL = strSQL & "INNER JOIN Ｑ＿貸出可能冊数 ON Ｔ＿図書.ID = Ｑ＿貸出可能冊数.ID " & vbCrLf
-        ' Every non-aggregated select expression is repeated here, and 書名かな and 著者名かな are added,
-        ' so ORDER BY can use any of these grouped columns.
+        ' Every non-aggregated select expression but the constant 予約 is repeated here (SQL Server
+        ' refuses a constant in GROUP BY), and 書名かな and 著者名かな are added, so ORDER BY can use any
+        ' of these grouped columns.
         strSQL = strSQL & "GROUP BY "
         strSQL = strSQL & "Ｔ＿図書詳細.書名, " & vbCrLf
         strSQL = strSQL & "Ｔ＿図書詳細.著者名, " & vbCrLf
@@ -425,7 +426,6 @@ Partial Public Class frm_13_Search
         "IIF(Ｔ＿図書.除籍フラグ= 0 AND Ｔ＿図書.不明図書フラグ= 1,'" & sqlImagePath & "Zoom_2.bmp'," & _
         "IIF(Ｑ＿貸出可能冊数.貸出可能冊数>0,'" & sqlImagePath & "Zoom.bmp'," &
         "IIF(Ｑ＿貸出可能冊数.帯出禁止カウント>0 ,'" & sqlImagePath & "Zoom.bmp','" & sqlImagePath & "Zoom_4.bmp')))))))), " & vbCrLf
-        strSQL = strSQL & "('" & sqlImagePath & "Zoom.jpg'), " & vbCrLf
         strSQL = strSQL & "Ｔ＿図書詳細.ID, " & vbCrLf
         strSQL = strSQL & "Ｑ＿貸出可能冊数.帯出禁止カウント, "
         strSQL = strSQL & "Ｔ＿図書詳細.書名かな, " & vbCrLf

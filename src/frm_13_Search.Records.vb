@@ -108,17 +108,17 @@ Partial Public Class frm_13_Search
         SQL = "SELECT "
         SQL = SQL & "Ｔ＿図書.登録番号,"                                                          ' T:登録番号
         SQL = SQL & "Ｔ＿図書詳細.ID,"                                                          ' DM:ID
-        SQL = SQL & "IIF(ISNULL(Ｔ＿図書詳細.書名),'',Ｔ＿図書詳細.書名),"               ' DM:書名
-        SQL = SQL & "IIF(ISNULL(Ｔ＿図書詳細.書名かな),'',Ｔ＿図書詳細.書名かな),"       ' DM:書名かな
-        SQL = SQL & "IIF(ISNULL(Ｔ＿図書詳細.著者名),'',Ｔ＿図書詳細.著者名),"           ' DM:著者名
-        SQL = SQL & "IIF(ISNULL(Ｔ＿図書詳細.著者名かな),'',Ｔ＿図書詳細.著者名かな),"   ' DM:著者名かな
-        SQL = SQL & "IIF(ISNULL(Ｔ＿図書詳細.叢書名等),'',Ｔ＿図書詳細.叢書名等),"       ' DM:叢書名
-        SQL = SQL & "IIF(ISNULL(Ｔ＿図書詳細.叢書名等かな),'',Ｔ＿図書詳細.叢書名等かな)," ' DM:叢書名かな
-        SQL = SQL & "IIF(ISNULL(Ｔ＿図書詳細.出版社),'',Ｔ＿図書詳細.出版社),"           ' DM:出版社
-        SQL = SQL & "IIF(ISNULL(Ｔ＿図書.保管場所),'',Ｔ＿図書.保管場所),"               ' Main:保管場所（元 DM:ISBN）
-        SQL = SQL & "IIF(ISNULL(Ｔ＿図書詳細.内容紹介),'',Ｔ＿図書詳細.内容紹介),"       ' DM:内容紹介
-        SQL = SQL & "IIF(ISNULL(Ｔ＿図書.請求番号),'',Ｔ＿図書.請求番号),"               ' Main:請求番号
-        SQL = SQL & "IIF(ISNULL(Ｔ＿図書.分類記号),'',Ｔ＿図書.分類記号) "               ' Main:分類記号
+        SQL = SQL & "ISNULL(Ｔ＿図書詳細.書名,''),"               ' DM:書名
+        SQL = SQL & "ISNULL(Ｔ＿図書詳細.書名かな,''),"       ' DM:書名かな
+        SQL = SQL & "ISNULL(Ｔ＿図書詳細.著者名,''),"           ' DM:著者名
+        SQL = SQL & "ISNULL(Ｔ＿図書詳細.著者名かな,''),"   ' DM:著者名かな
+        SQL = SQL & "ISNULL(Ｔ＿図書詳細.叢書名等,''),"       ' DM:叢書名
+        SQL = SQL & "ISNULL(Ｔ＿図書詳細.叢書名等かな,'')," ' DM:叢書名かな
+        SQL = SQL & "ISNULL(Ｔ＿図書詳細.出版社,''),"           ' DM:出版社
+        SQL = SQL & "ISNULL(Ｔ＿図書.保管場所,''),"               ' Main:保管場所（元 DM:ISBN）
+        SQL = SQL & "ISNULL(Ｔ＿図書詳細.内容紹介,''),"       ' DM:内容紹介
+        SQL = SQL & "ISNULL(Ｔ＿図書.請求番号,''),"               ' Main:請求番号
+        SQL = SQL & "ISNULL(Ｔ＿図書.分類記号,'') "               ' Main:分類記号
         SQL = SQL & "FROM Ｔ＿図書 "
         SQL = SQL & "LEFT JOIN Ｔ＿図書詳細 ON Ｔ＿図書.ID = Ｔ＿図書詳細.ID "
 

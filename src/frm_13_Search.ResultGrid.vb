@@ -73,10 +73,6 @@ Partial Public Class frm_13_Search
         SQLstr = SQLstr & "Ｔ＿図書詳細.書名, " & vbNewLine
         SQLstr = SQLstr & "Ｔ＿図書詳細.著者名, " & vbNewLine
         SQLstr = SQLstr & "Ｔ＿図書詳細.出版社, " & vbNewLine
-        If Flg_Yoyaku = 1 Then
-            '予約あり
-            SQLstr = SQLstr & "('" & ImagePath & "Zoom.jpg'), " & vbNewLine
-        End If
         SQLstr = SQLstr & "Ｔ＿図書詳細.ID, " & vbNewLine
         SQLstr = SQLstr & "Ｑ＿貸出可能冊数.帯出禁止カウント, "
         SQLstr = SQLstr & "Ｑ＿貸出可能冊数.貸出可能冊数, Ｑ＿貸出可能冊数.蔵書数, Ｑ＿貸出可能冊数.貸出冊数, Ｔ＿図書.除籍フラグ, Ｔ＿図書.不明図書フラグ, " & vbNewLine
