@@ -271,6 +271,10 @@ Partial Public Class frm_21_Rental
     Private Function Junban(ByVal BOOKNO As Double, ByVal Riyousya As Double) As Boolean
         'ここではデータを扱わないがDataTableが使えるので追加
         Dim RDRRows As New DataTable
+        ' The local Cn and SQL shadow the shared fields, on which CreateYoyakuMessage's reader is
+        ' still open while this runs.
+        Dim Cn As New SqlClient.SqlConnection
+        Dim SQL As New SqlClient.SqlCommand
         Dim reader As SqlClient.SqlDataReader
         RDRRows.Columns.Add(New DataColumn("ID", GetType(Double)))
         RDRRows.Columns.Add(New DataColumn("予約日", GetType(String)))
