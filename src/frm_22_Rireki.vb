@@ -1374,7 +1374,7 @@ Public Class frm_22_Rireki
         If 0 < Len(txt_TourokuNo.Text) Then
             ' A failed lookup resets the period to the school-year defaults even when the boxes
             ' held valid dates, and returns focus to the registration box. GetBookInfo has already
-            ' shown the error.
+            ' shown the error for an unknown number.
             If GetBookInfo(txt_TourokuNo.Text) = False Then
                 txt_Syomei.Text = "資料が存在しません"
                 txt_TourokuNo.Text = ""
@@ -1471,7 +1471,7 @@ Public Class frm_22_Rireki
         End If
     End Sub
 
-    Private Function GetBookInfo(ByVal IN_BOOK_NO As Double) As Boolean
+    Private Function GetBookInfo(ByVal IN_BOOK_NO As String) As Boolean
         Dim oConn As System.Data.SqlClient.SqlConnection = New System.Data.SqlClient.SqlConnection 'SQLのコネクション
         Dim oCommand As System.Data.SqlClient.SqlCommand = New System.Data.SqlClient.SqlCommand    'SQLコマンド
         Dim oDataReader As System.Data.SqlClient.SqlDataReader                                      'SQLデータリーダー
@@ -1488,7 +1488,9 @@ Public Class frm_22_Rireki
             oCommand.Connection = oConn
 
             oCommand.CommandText = StrSQL
-            oCommand.Parameters.AddWithValue("@BOOK_NO", IN_BOOK_NO)
+            ' The number is converted here, inside the Try, so that letters, which the key filter
+            ' lets through, end in the Catch.
+            oCommand.Parameters.AddWithValue("@BOOK_NO", CDbl(IN_BOOK_NO))
 
             oConn.Open()
             oDataReader = oCommand.ExecuteReader()

@@ -501,6 +501,9 @@ Partial Public Class frm_25_Kojinn
                         txt_SeitoNo.Focus()
                         Exit Sub
                     End If
+                Else
+                    ' The CD_FLG2 cut leaves a one-character entry empty, with nothing to look up.
+                    Exit Sub
                 End If
                 ' The text is passed to a Double parameter under Option Strict Off, so "00123" is
                 ' looked up as 123. Leading zeros make no difference, but a non-numeric string

@@ -147,6 +147,18 @@ Public Class RecordTests
             Assert.Equal({"入力した登録番号が、間違っています。"}, Enter(book, "txt_TourokuNo", "999999"))
             Assert.Equal("", Find(Of Control)(book, "txt_Syomei").Text)
             Assert.Empty(Borrowers(book))
+            ' Letters pass the key filter; leaving the box or Enter finds no book.
+            Assert.Empty(Program.Type(book, "txt_TourokuNo", "12A"))
+            Assert.Equal("資料が存在しません", Find(Of Control)(book, "txt_Syomei").Text)
+            Assert.Empty(Enter(book, "txt_TourokuNo", "12A"))
+            Assert.Empty(Borrowers(book))
+            Back(book)
+
+            ' With the check digit cut (CD有無 2) a one-character number leaves nothing to look up.
+            Program.Scalar("UPDATE Ｔ＿基本情報 SET CD有無 = 2")
+            user = Program.OpenFromMenu(frame, "MenuButton3")
+            Assert.Empty(Enter(user, "txt_SeitoNo", "5"))
+            Assert.Empty(Loans(user))
         Finally
             Program.Answering(Sub() frame.Close())
         End Try
