@@ -65,15 +65,14 @@ Partial Public Class frm_Etc_Yoyaku
             ' Requiring a user number drops reservations whose student number has no row in Ｔ＿利用者,
             ' even though the join is a LEFT JOIN.
             oString += "WHERE Ｔ＿利用者.利用者番号 Is Not Null AND Ｔ＿予約.ID=@BOOK_ID "
-            ' Grouping on every selected column merges reservations that match in all of them. For
-            ' example, the same user reserving the same book twice on the same date shows as one
-            ' row.
+            ' Grouping on the selected columns (SQL Server refuses a constant such as '' there)
+            ' merges reservations that match in all of them. For example, the same user reserving
+            ' the same book twice on the same date shows as one row.
             oString += "GROUP BY Ｔ＿予約.予約日, "
             oString += "Ｔ＿予約.ID, "
             oString += "Ｔ＿利用者.利用者番号, "
             oString += "Ｔ＿利用者.利用者氏名, "
             oString += "Ｔ＿利用者.利用者, "
-            oString += "'', "
             oString += "Ｔ＿図書詳細.書名, "
             oString += "Ｔ＿利用者.ふりがな, "
             oString += "Ｔ＿利用者.性別 "
@@ -93,7 +92,7 @@ Partial Public Class frm_Etc_Yoyaku
             oString += "ISNULL(Ｔ＿図書詳細.書名,'')AS 書名, "
             oString += "(@IMAGE_FILE) AS 取消, "
             oString += "ISNULL(Ｔ＿利用者.ふりがな,'')AS ふりがな, "
-            oString += "Ｔ＿利用者.性別 "
+            oString += "ISNULL(Ｔ＿利用者.性別,'') AS 性別 "
             oString += "FROM (Ｔ＿図書 INNER JOIN "
             oString += "(Ｔ＿予約 LEFT JOIN Ｔ＿利用者 ON Ｔ＿予約.生徒番号 = Ｔ＿利用者.利用者番号) ON Ｔ＿図書.ID = Ｔ＿予約.ID) "
             oString += "INNER JOIN Ｔ＿図書詳細 ON Ｔ＿予約.ID = Ｔ＿図書詳細.ID "
@@ -103,10 +102,9 @@ Partial Public Class frm_Etc_Yoyaku
             oString += "Ｔ＿利用者.利用者番号, "
             oString += "ISNULL(Ｔ＿利用者.利用者氏名,''), "
             oString += "ISNull(Ｔ＿利用者.利用者,''), "
-            oString += "'', "
             oString += "ISNULL(Ｔ＿図書詳細.書名,''), "
             oString += "ISNULL(Ｔ＿利用者.ふりがな,''), "
-            oString += "Ｔ＿利用者.性別 "
+            oString += "ISNULL(Ｔ＿利用者.性別,'') "
             oString += "ORDER BY Ｔ＿予約.予約日 DESC, "
             oString += "Ｔ＿予約.ID ASC "
         End If
@@ -407,8 +405,8 @@ Partial Public Class frm_Etc_Yoyaku
         Else
             ' The lookup happens only while no name is shown. Changing the code after a user is
             ' displayed does not fetch again until the name is cleared.
-            If txt_Name.Text = "" Then
-                ' The text must be numeric here, since CDbl raises on anything else.
+            ' Text that is not numeric is not looked up; txt_Code_Validated then shows the message.
+            If txt_Name.Text = "" And IsNumeric(txt_Code.Text) Then
                 Call SearchUserInfo(CDbl(txt_Code.Text))
             Else
             End If

@@ -317,8 +317,10 @@ Partial Public Class frm_Etc_Yoyaku
         If Len(txt_Code.Text) > 0 Then
             If Not IsNumeric(txt_Code.Text) Then
                 MsgBox("入力形式が違います", MsgBoxStyle.OkOnly, "入力エラー")
-                ' Focus goes back to the box, but the rejected text stays as typed.
-                txt_Code.Focus()
+                ' Focus goes back to the box, but the rejected text stays as typed. It is posted so
+                ' that it follows the move that set off this validation, which under Mono would
+                ' otherwise take the focus again and validate the box once more, without end.
+                txt_Code.BeginInvoke(New MethodInvoker(Sub() txt_Code.Focus()))
             End If
         End If
 

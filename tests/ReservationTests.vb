@@ -90,6 +90,7 @@ Public Class ReservationTests
             Sub(window)
                 Assert.Equal({"該当する利用者が存在しません。"}, Enter(window, "txt_Code", "9999"))
                 Assert.Equal({"入力形式が違います"}, Enter(window, "txt_Code", "12A"))
+                Assert.Equal({"入力形式が違います"}, Program.Type(window, "txt_Code", "12A"))
                 Program.Scalar("INSERT INTO Ｔ＿予約 (予約日, ID, 生徒番号) VALUES ('2026/12/01', 1, 1001), ('2026/12/02', 2, 1001), ('2026/12/03', 3, 1001)")
                 Assert.Equal({"予約されている可能冊数を超過しています"}, Enter(window, "txt_Code", "1001"))
                 Assert.Equal({"この本はすでに予約されています。"}, Enter(window, "txt_Code", "1002"))
