@@ -299,8 +299,8 @@ Partial Public Class frm_Etc_Yoyaku
         If tblYoyaku.Rows.Count > 0 Then
             Dim i As Integer
             For i = 0 To tblYoyaku.Rows.Count - 1
-                Call Henkyaku()
-                If tblYoyaku.Rows(i)(2) = Henkyaku() Then
+                Call Henkyaku(tblYoyaku.Rows(i)(2))
+                If tblYoyaku.Rows(i)(2) = Henkyaku(tblYoyaku.Rows(i)(2)) Then
                     tblYoyaku.Rows(i)(0) = True
                 End If
             Next
@@ -311,25 +311,29 @@ Partial Public Class frm_Etc_Yoyaku
     End Sub
 
     ''' <summary>
-    ''' Returns the reservation ID from the first row of the query, or 0 when no loan matches. A
-    ''' query error is shown in a message box and also gives 0.
+    ''' Returns the reservation ID when a copy of that reserved title was returned today, or 0 when
+    ''' no loan matches. A query error is shown in a message box and also gives 0.
     ''' </summary>
-    Private Function Henkyaku() As Long
+    Private Function Henkyaku(ByVal ID As Long) As Long
         Dim Ret As Long
         Dim sql As String
         sql = ("SELECT Ｔ＿予約.ID, T_貸出.貸出中フラグ, T_貸出.返却年月日 ")
         sql = sql & ("FROM (T_貸出 INNER JOIN Ｔ＿図書 ON T_貸出.登録番号 = Ｔ＿図書.登録番号) INNER JOIN (Ｔ＿予約 INNER JOIN Ｔ＿図書詳細 ON Ｔ＿予約.ID = Ｔ＿図書詳細.ID) ON Ｔ＿図書.ID = Ｔ＿図書詳細.ID ")
         sql = sql & ("WHERE T_貸出.貸出中フラグ= 0 ")
-        ' Limits the query to loans that are not out and whose return date is today.
-        sql = sql & ("AND T_貸出.返却年月日 = #" & Today & "#")
+        ' Limits the query to the given reservation and to loans that are not out and whose return
+        ' date is today.
+        sql = sql & ("AND T_貸出.返却年月日 = @Today AND Ｔ＿予約.ID = @ID")
 
         Try
             oConn.ConnectionString = Connection
             oCommand.Connection = oConn
             oCommand.CommandText = sql
+            oCommand.Parameters.Clear()
+            oCommand.Parameters.AddWithValue("@Today", Today)
+            oCommand.Parameters.AddWithValue("@ID", ID)
             oConn.Open()
             oDataReader = oCommand.ExecuteReader()
-            ' Only the first matching row is read; any further rows are ignored.
+            ' Only the first matching row is read; further rows are other copies of the same title.
             If oDataReader.HasRows Then
                 oDataReader.Read()
                 Ret = CLng(CInt(oDataReader("ID")).ToString)
